@@ -1,0 +1,18 @@
+Imports System.Web
+Imports System.Web.HttpContext
+Imports System.Security.Principal
+
+
+''' <summary>
+''' Values are implicit, 0 to 4, so inserting members renumbers later ones.
+''' </summary>
+Public Enum UserAction
+    DeleteRecords
+    
+    ExportToExcel
+    
+    RemoteAdmin
+    
+    HandheldSync
+    AccountingLink
+End Enum
