@@ -3,22 +3,22 @@
 
 Namespace WScript
 
-    ''' <summary>A shortcut to TargetPath, saved at FullName.</summary>
+    ''' <summary>A shortcut to TargetPath, saved at the path given to CreateShortcut.</summary>
     Public Class Shortcut
 
-        Public ReadOnly FullName As String
+        Private ReadOnly PathLink As String
         Public TargetPath As String = ""
         Public WorkingDirectory As String = ""
-        ''' <summary>1 normal, 3 maximized, 7 minimized (4 as the plug-in sets it).</summary>
+        ''' <summary>The window style number the target opens with; only written down here.</summary>
         Public WindowStyle As Integer = 1
 
         Friend Sub New(ByVal PathLink As String)
-            FullName = PathLink
+            Me.PathLink = PathLink
         End Sub
 
         ''' <summary>Writes the shortcut file as lines "Name=value".</summary>
         Public Sub Save()
-            IO.File.WriteAllText(FullName, "[Shortcut]" & vbCrLf & "TargetPath=" & TargetPath & vbCrLf &
+            IO.File.WriteAllText(PathLink, "[Shortcut]" & vbCrLf & "TargetPath=" & TargetPath & vbCrLf &
                                  "WorkingDirectory=" & WorkingDirectory & vbCrLf & "WindowStyle=" & WindowStyle & vbCrLf)
         End Sub
 
