@@ -141,6 +141,8 @@ Namespace Act.Framework
         Public ReadOnly Records As New Dictionary(Of String, List(Of MutableEntities.MutableEntity))(StringComparer.OrdinalIgnoreCase)
         ''' <summary>Named lists of names from the data file, e.g. "ActivityTypes", "Priorities", "HistoryTypes", "NoteTypes".</summary>
         Public ReadOnly Lists As New Dictionary(Of String, List(Of String))(StringComparer.OrdinalIgnoreCase)
+        ''' <summary>The users of the database (from the data file).</summary>
+        Public ReadOnly Users As New List(Of Global.Act.Framework.Users.User)
 
         Public Function RecordsOf(kind As String) As List(Of MutableEntities.MutableEntity)
             If Not Records.ContainsKey(kind) Then Records(kind) = New List(Of MutableEntities.MutableEntity)
