@@ -41,13 +41,13 @@ Partial Public Module ACTFMFunctions
   '''</summary>
   Public Enum UserAction
     ''' <summary>
-    ''' Members take implicit values 0 to 4 in this order. Inserting a member renumbers those after
-    ''' it.
+    ''' Members take implicit values 0 to 4 in the order of the root UserAction (UserAction.vb), so
+    ''' either enum's value names the same action in CanUserDoThis.
     ''' </summary>
     DeleteRecords
     ExportToExcel
-    HandheldSync
     RemoteAdmin
+    HandheldSync
     AccountingLink
   End Enum
 

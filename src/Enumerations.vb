@@ -17,3 +17,26 @@ Friend Enum WhichDays
     LastFourth = 5
     LastFifth = 6
 End Enum
+
+''' <summary>
+''' The record kinds that have their own fields in the schema; GetACTEntityType maps them to ACT!'s
+''' RecordType.
+''' </summary>
+Public Enum EntityType
+    Contact
+    Company
+    Group
+    Opportunity
+End Enum
+
+''' <summary>
+''' The project's own classification of a field's data (not ACT!'s FieldDataType).
+''' </summary>
+Public Enum FieldType
+    Character
+    Number
+    [Decimal]
+    [Date]
+    DateTime
+    YesNo
+End Enum

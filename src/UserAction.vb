@@ -4,7 +4,7 @@ Imports System.Security.Principal
 
 
 ''' <summary>
-''' Values are implicit, 0 to 4, so inserting members renumbers later ones.
+''' Values are implicit, 0 to 4, in the order of ACTFMFunctions.UserAction, which CanUserDoThis takes.
 ''' </summary>
 Public Enum UserAction
     DeleteRecords
