@@ -40,12 +40,6 @@ Partial Public Module ACTFMFunctions
       Contact.FullName = Trim(ACTContact.FirstName & " " & ACTContact.LastName)
     End If
 
-    WhatInfo = "Checking if we actually found the company"
-    If Not Company Is Nothing Then
-      ' Company linking and all field writes are saved together by the single Update at the end.
-      ACTLinkCompany(Contact, Company)
-    End If
-
     ' An empty EditDate becomes the earliest date so CDate below can parse it. No stored EDITDATE
     ' is earlier, so an undated record only fills fields that are empty. An unparseable date
     ' raises an error and goes to the handler.
@@ -114,6 +108,13 @@ Partial Public Module ACTFMFunctions
           SetData(Contact, ACTContact.Fields(i), ACTContact.Values(i), False)
         End If
       Next
+    End If
+
+    WhatInfo = "Checking if we actually found the company"
+    If Not Company Is Nothing Then
+      ' Linking saves the contact and so sets its EDITDATE to now; it comes after the field writes
+      ' so that their date checks still see the stored EDITDATE.
+      ACTLinkCompany(Contact, Company)
     End If
 
     Contact.Update()

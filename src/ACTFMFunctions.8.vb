@@ -160,7 +160,7 @@ Partial Public Module ACTFMFunctions
                 Next
                 For i = 0 To EmailAddresses.Count - 1
                     'Add secondary email criteria to MyArray, MyOper, MyValue, and SearchType
-                    Dim secCount As Integer = lCount - (EmailAddresses.Count - i)
+                    Dim secCount As Integer = lCount - (EmailAddresses.Count - 1 - i)
                     MyArray.Add(SecCol.DisplayName.ToString())
                     MyValue.Add(CStr(EmailAddresses(i)))
                     MyOper(secCount) = LogicalOperator.Or

@@ -391,8 +391,9 @@ L0:
                     End If
                 End If
                 ' An empty or Nothing value switches SearchType(i) to 101 unless it is 100. This
-                ' change is written back into the caller's array.
-                If (FieldValue(i) = "" Or FieldValue(i) = String.Empty Or FieldValue(i) = Nothing) And (Not SearchType(i) = 100) Then
+                ' change is written back into the caller's array. Only text can be empty, so a
+                ' yes/no, number or date value is not compared with "" (that would throw).
+                If (FieldValue(i) Is Nothing OrElse (TypeOf FieldValue(i) Is String AndAlso CStr(FieldValue(i)) = "")) And (Not SearchType(i) = 100) Then
                     SearchType(i) = 101
                     v = CType(100, Act.Framework.Lookups.ValueEnum)
                 ElseIf SearchType(i) = 100 Then

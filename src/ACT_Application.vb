@@ -336,8 +336,8 @@ ErrHandler:
 
             StillToDo = "going through its sub controls"
             If ThisControl.Controls.Count > 0 Then
-                FindControlType(ThisControl, ControlName)
-
+                FindControlName = FindControlName(ThisControl, ControlName)
+                If Not FindControlName Is Nothing Then Exit Function
             End If
         Next
 
@@ -371,8 +371,8 @@ ErrHandler:
             End If
             StillToDo = "going through its sub controls"
             If ThisControl.Controls.Count > 0 Then
-                FindControlType(ThisControl, ControlType)
-
+                FindControlType = FindControlType(ThisControl, ControlType)
+                If Not FindControlType Is Nothing Then Exit Function
             End If
         Next
 
