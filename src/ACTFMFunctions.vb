@@ -203,7 +203,7 @@ Partial Public Module ACTFMFunctions
     Dim Field As Object = Nothing
     Dim Item As Object = Nothing
 
-    Select Case List.GetType().ToString()
+    Select Case List?.GetType().ToString()
       Case "Act.Framework.Contacts.ContactList"
         Item = CType(Item, Act.Framework.Contacts.Contact)
         Field = CType(Field, Act.Framework.Contacts.ContactFieldDescriptor)
