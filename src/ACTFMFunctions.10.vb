@@ -56,7 +56,7 @@ Partial Public Module ACTFMFunctions
     ''' </summary>
     Private Sub CreateSpilloverTable(ByVal EntityType As EntityType)
 
-        Dim oConn As SqlClient.SqlConnection = GetSAPass.GetConn(ACTFM.CurrentHost, 30)
+        Using oConn As SqlClient.SqlConnection = GetSAPass.GetConn(ACTFM.CurrentHost, 30)
         ' All unqualified object names below resolve in the current database.
         oConn.ChangeDatabase(ACTFM.CurrentDatabase)
 
@@ -399,6 +399,7 @@ Partial Public Module ACTFMFunctions
             ' The stage number tells which step failed. Objects built by earlier steps remain.
             Throw New Exception("Error at step " & intStage & ":  " & ex.Message, ex)
         End Try
+        End Using
     End Sub
 
 #End Region

@@ -38,7 +38,7 @@ Partial Public Module ACTFMFunctions
         Dim retval As New System.Collections.ArrayList
         Dim FieldDisplayNames() As String
         ' Matching is case-insensitive. A value outside the listed record types leaves
-        ' ColumnInfoList as Nothing.
+        ' ColumnInfoList as Nothing, and the list returned is empty.
         Dim strRecType As String = UCase(RecordType)
         Dim idx As Integer
         Dim idx2 As Integer
@@ -123,7 +123,7 @@ Partial Public Module ACTFMFunctions
         ' itmObject is an Object, so IsBrowsable, IsReadOnly, DisplayName, Name and TableName are
         ' resolved at run time on each descriptor type. CriteriaColumn entries are tested through
         ' Column.IsDisplayed and Column.IsProtected instead.
-        For Each itmObject In ColumnInfoList
+        For Each itmObject In If(ColumnInfoList, New Object() {})
 
             Select Case ReturnData
 
@@ -148,9 +148,9 @@ Partial Public Module ACTFMFunctions
                         End If
                     Else
                         ' Without OnlyVisible, hidden fields are kept, and only the NoSystem
-                        ' filter applies.
-                        If NoSystem = False Or _
-                            (NoSystem = True And (itmObject.IsReadOnly = False)) Then
+                        ' filter applies; a field without a display name has none to list.
+                        If itmObject.DisplayName Is Nothing = False AndAlso (NoSystem = False Or _
+                            (NoSystem = True And (itmObject.IsReadOnly = False))) Then
                             retval.Add(itmObject.DisplayName.ToString)
                         End If
                     End If

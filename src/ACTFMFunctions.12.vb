@@ -48,7 +48,7 @@ Partial Public Module ACTFMFunctions
             End If
 
             If UCase(FieldName) = "CREATE DATE" Then
-                Dim objConn As New SqlClient.SqlConnection(GetConnectionString())
+                Using objConn As New SqlClient.SqlConnection(GetConnectionString())
                 objConn.Open()
                 ' The update must run against the database ACTFM has open, so the connection
                 ' switches to it before the command runs.
@@ -62,6 +62,7 @@ Partial Public Module ACTFMFunctions
                 objCmd.ExecuteNonQuery()
                 objCmd.Dispose()
                 objConn.Close()
+                End Using
 
                 Exit Sub
             End If
@@ -94,14 +95,15 @@ Partial Public Module ACTFMFunctions
                         FullName = Mid(FullName, x + 1, Len(FullName))
                     Catch ex As Exception
                     End Try
-                    FullName = FullName.Replace(FN, "")
+                    ' Only when the split above failed (x is still 0), so a first name that also
+                    ' occurs inside the last or middle name is left there.
+                    If x = 0 Then FullName = FullName.Replace(FN, "")
                 End If
 
                 If LN.Length > 0 Then
                     Try
-                        ' The suffix is read from one character past the last name and is at most
-                        ' Len(LN) characters long.
-                        HoldData = Mid(FullName, InStr(FullName, LN, CompareMethod.Text) + Len(LN) + 1, Len(LN)).Trim
+                        ' The suffix is the rest of the name from one character past the last name.
+                        HoldData = Mid(FullName, InStr(FullName, LN, CompareMethod.Text) + Len(LN) + 1).Trim
                         FullName = Mid(FullName, 1, InStr(FullName, LN, CompareMethod.Text) - 1)
                     Catch ex As Exception
                     End Try
@@ -176,12 +178,14 @@ Partial Public Module ACTFMFunctions
                         FullName = Mid(FullName, x + 1, Len(FullName))
                     Catch ex As Exception
                     End Try
-                    FullName = FullName.Replace(FN, "")
+                    ' Only when the split above failed (x is still 0), so a first name that also
+                    ' occurs inside the last or middle name is left there.
+                    If x = 0 Then FullName = FullName.Replace(FN, "")
                 End If
 
                 If LN.Length > 0 Then
                     Try
-                        HoldData = Mid(FullName, InStr(FullName, LN, CompareMethod.Text) + Len(LN) + 1, Len(LN)).Trim
+                        HoldData = Mid(FullName, InStr(FullName, LN, CompareMethod.Text) + Len(LN) + 1).Trim
                         FullName = Mid(FullName, 1, InStr(FullName, LN, CompareMethod.Text) - 1)
                     Catch ex As Exception
                     End Try
@@ -248,12 +252,14 @@ Partial Public Module ACTFMFunctions
                         FullName = Mid(FullName, x + 1, Len(FullName))
                     Catch ex As Exception
                     End Try
-                    FullName = FullName.Replace(FN, "")
+                    ' Only when the split above failed (x is still 0), so a first name that also
+                    ' occurs inside the last or middle name is left there.
+                    If x = 0 Then FullName = FullName.Replace(FN, "")
                 End If
 
                 If LN.Length > 0 Then
                     Try
-                        HoldData = Mid(FullName, InStr(FullName, LN, CompareMethod.Text) + Len(LN) + 1, Len(LN)).Trim
+                        HoldData = Mid(FullName, InStr(FullName, LN, CompareMethod.Text) + Len(LN) + 1).Trim
                         FullName = Mid(FullName, 1, InStr(FullName, LN, CompareMethod.Text) - 1)
                     Catch ex As Exception
                     End Try
@@ -261,7 +267,7 @@ Partial Public Module ACTFMFunctions
                 End If
 
 
-                MN = GStr(Data.Trim)
+                MN = GStr(Data).Trim
 
                 Try
                     Dim CombinedData As String = CT.Trim & " " & FN.Trim & " " & MN.Trim & " " & LN.Trim & " " & HoldData.Trim
@@ -307,7 +313,7 @@ Partial Public Module ACTFMFunctions
 
             ' A descriptor displayed as Record Creator, returned for some other name, is treated
             ' as a bad match, and the user chooses whether to write to it anyway.
-            If f.DisplayName.ToString = "Record Creator" And UCase(CurrentFieldName) <> "RECORD CREATOR" Then
+            If f IsNot Nothing AndAlso f.DisplayName.ToString = "Record Creator" And UCase(CurrentFieldName) <> "RECORD CREATOR" Then
                 Dim message As Integer = MsgBox(CurrentFieldName & " appears to be an invalid field name.  Do you want to continue?", MsgBoxStyle.YesNo)
                 If message = vbNo Then
                     Exit Sub
@@ -364,14 +370,14 @@ Partial Public Module ACTFMFunctions
                 Case "PRODUCT"
                     Dim po As Act.Framework.Opportunities.ProductFieldDescriptor = f
                     If po Is Nothing Then
-                        po = ACTGetDBFieldObject(FieldName, CurrentFieldName, True, True)
+                        po = ACTGetDBFieldObject(CurrentFieldName, ObjectType, True, True)
                     End If
 
                     SetDataWithField(ACTObject, po, Data)
                 Case "SECONDARYCONTACT"
                     Dim cf As Act.Framework.Contacts.ContactFieldDescriptor = f
                     If cf Is Nothing Then
-                        cf = ACTGetDBFieldObject(FieldName, CurrentFieldName, True, True)
+                        cf = ACTGetDBFieldObject(CurrentFieldName, ObjectType, True, True)
                     End If
                     SetDataWithField(ACTObject, cf, Data)
             End Select

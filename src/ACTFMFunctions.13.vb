@@ -103,14 +103,14 @@ Partial Public Module ACTFMFunctions
                 End If
             End If
             Try
-                ' If conversion fails, a message is shown and the unconverted value is still
-                ' written below.
+                ' If conversion fails, a message is shown (in an interactive session only) and the
+                ' unconverted value is still written below.
                 Data = GetDataAsTypeForField(Field, Data)
             Catch ex As Exception
                 Try
-                    MsgBox("Error getting data as correct type for " & Field.DisplayName.ToString & "." & vbCrLf & ex.Message)
+                    If Environment.UserInteractive Then MsgBox("Error getting data as correct type for " & Field.DisplayName.ToString & "." & vbCrLf & ex.Message)
                 Catch ex2 As Exception
-                    MsgBox("Error getting displayname for field." & vbCrLf & ex2.Message)
+                    If Environment.UserInteractive Then MsgBox("Error getting displayname for field." & vbCrLf & ex2.Message)
                 End Try
             End Try
             Try

@@ -118,7 +118,8 @@ Partial Public Module ACTFMFunctions
                         ' With dbo.A.B stored, this selects column B from table A.
                         IntValue = NewParameterizedCommand("SELECT " & QuoteName(RealTableName) & " FROM " & QuoteName(RealColumnName) & " WHERE " & QuoteName(IDField) & " = @p0 AND " & QuoteName(RefTypeColumn) & " = @p1", SQLConn, IDFieldVal, RefTypeID).ExecuteScalar
                     ElseIf RealColumnName <> TableName And RealColumnName.Length > 0 Then
-                        IntValue = NewParameterizedCommand("SELECT " & QuoteName(RealColumnName) & " FROM " & QuoteName(RealTableName) & " WHERE " & QuoteName(IDField) & " = @p0", SQLConn, IDFieldVal).ExecuteScalar
+                        ' As above, column B from table A.
+                        IntValue = NewParameterizedCommand("SELECT " & QuoteName(RealTableName) & " FROM " & QuoteName(RealColumnName) & " WHERE " & QuoteName(IDField) & " = @p0", SQLConn, IDFieldVal).ExecuteScalar
                     Else
                         IntValue = NewParameterizedCommand("SELECT " & QuoteName(ColumnName) & " FROM " & QuoteName(TableName) & " WHERE " & QuoteName(IDField) & " = @p0", SQLConn, IDFieldVal).ExecuteScalar
                     End If
@@ -129,7 +130,10 @@ Partial Public Module ACTFMFunctions
                     ' empty column.
                     If IntValue Is DBNull.Value Then IntValue = Nothing
                 Catch ex As Exception
+                    SQLConn.Dispose()
                     IntValue = Nothing
+                    ' A failed query is an error (the handler below returns Nothing), not a blank field.
+                    Throw
                 End Try
                 Temp = IntValue
 
@@ -142,7 +146,7 @@ Partial Public Module ACTFMFunctions
                 If ReturnString = True Then
                     If Not Temp Is Nothing Then
                         ' ACTFieldType values 10 to 13 are treated as date fields.
-                        Select Case CByte(MyField.Field.ACTFieldType)
+                        Select Case CInt(MyField.Field.ACTFieldType)
                             Case 10, 11, 12, 13
                                 'date field
                                 If Temp.ToString = "12:00:00 AM" Then
@@ -242,10 +246,11 @@ Partial Public Module ACTFMFunctions
                 End Select
             End If
 
-            ' Only descriptors with a DisplayName are counted, so the arrays are sized to exactly
-            ' those entries. A count of 0 gives empty arrays, and the result is Nothing.
+            ' Only descriptors with a DisplayName are counted (every lookup column is, since the
+            ' lookup pass below keeps them all), so the arrays are sized to exactly those entries.
+            ' A count of 0 gives empty arrays, and the result is Nothing.
             For Each Field In Fields
-                If Not Field.DisplayName Is Nothing Then ncount = ncount + 1
+                If ForLookup = True Or Not Field.DisplayName Is Nothing Then ncount = ncount + 1
             Next
 
             StepDesc = "Dimming my arrays"

@@ -127,10 +127,11 @@ Partial Public Module ACTFMFunctions
             eString = "Getting the number of fields with an actual display name"
             Dim DisplayNameCount As Integer
             For Each oField In Fields
-                ' Only fields with a display name are counted, and the three arrays are sized
-                ' from this count. With a count of 0 they are zero-length, no pass below runs,
-                ' and the function returns Nothing.
-                If oField.DisplayName IsNot Nothing Then DisplayNameCount = DisplayNameCount + 1
+                ' Only fields with a display name are counted (every lookup column is, since the
+                ' lookup pass below keeps them all), and the three arrays are sized from this
+                ' count. With a count of 0 they are zero-length, no pass below runs, and the
+                ' function returns Nothing.
+                If ForLookup Or oField.DisplayName IsNot Nothing Then DisplayNameCount = DisplayNameCount + 1
             Next
 
             eString = "Dimming my arrays"
@@ -387,6 +388,8 @@ Partial Public Module ACTFMFunctions
                     ColFieldDesc = ACTFM.Products.GetFieldDescriptors
 
             End Select
+            ' A record type not listed above has no descriptors to search.
+            If ColFieldDesc Is Nothing Then Return Nothing
 
             If TableName.Length > 0 And ColumnName.Length > 0 Then
                 ' For Each reuses oFieldDescriptor as its loop variable, so when no element
@@ -399,7 +402,7 @@ Partial Public Module ACTFMFunctions
                         Exit For
                     End If
                 Next
-                If Not (oFieldDescriptor.TableName.ToString = TableName And _
+                If oFieldDescriptor IsNot Nothing AndAlso Not (oFieldDescriptor.TableName.ToString = TableName And _
                         oFieldDescriptor.ColumnName.ToString = ColumnName) Then
                     oFieldDescriptor = Nothing
                 End If
@@ -414,8 +417,8 @@ Partial Public Module ACTFMFunctions
                         Exit For
                     End If
                 Next
-                If JustText(CType(oFieldDescriptor.DisplayName, String)).ToUpper = JustText(FieldName).ToUpper Or _
-                    JustText(CType(oFieldDescriptor.ColumnName, String)).ToUpper = JustText(FieldName).ToUpper Then
+                If oFieldDescriptor IsNot Nothing AndAlso (JustText(CType(oFieldDescriptor.DisplayName, String)).ToUpper = JustText(FieldName).ToUpper Or _
+                    JustText(CType(oFieldDescriptor.ColumnName, String)).ToUpper = JustText(FieldName).ToUpper) Then
 
                 Else
                     oFieldDescriptor = Nothing
@@ -433,8 +436,8 @@ Partial Public Module ACTFMFunctions
                         Exit For
                     End If
                 Next
-                If JustText(CType(oFieldDescriptor.DisplayName, String)).Replace("Phone", "").Replace("Extension", "").Trim.ToUpper = JustText(FieldName).Replace("Phone", "").Replace("Extension", "").Trim.ToUpper Or _
-                    JustText(CType(oFieldDescriptor.ColumnName, String)).Replace("Phone", "").Replace("Extension", "").Trim.ToUpper = JustText(FieldName).Replace("Phone", "").Replace("Extension", "").Trim.ToUpper Then
+                If oFieldDescriptor IsNot Nothing AndAlso (JustText(CType(oFieldDescriptor.DisplayName, String)).Replace("Phone", "").Replace("Extension", "").Trim.ToUpper = JustText(FieldName).Replace("Phone", "").Replace("Extension", "").Trim.ToUpper Or _
+                    JustText(CType(oFieldDescriptor.ColumnName, String)).Replace("Phone", "").Replace("Extension", "").Trim.ToUpper = JustText(FieldName).Replace("Phone", "").Replace("Extension", "").Trim.ToUpper) Then
 
                 Else
                     oFieldDescriptor = Nothing
@@ -447,7 +450,8 @@ Partial Public Module ACTFMFunctions
 
     ''' <summary>
     ''' Returns the field length derived from the descriptor whose name matches FieldName,
-    ''' searching the fields of the record type that corresponds to TheEntityType.
+    ''' searching the fields of the record type that corresponds to TheEntityType; 0 when no
+    ''' field has that name.
     ''' </summary>
     Public Function ACTGetFieldLength(ByVal FieldName As String, ByVal TheEntityType As EntityType) As Integer
         Dim EntityType As RecordType = GetACTEntityType(TheEntityType)
@@ -461,6 +465,7 @@ Partial Public Module ACTFMFunctions
                 Exit For
             End If
         Next
+        If fd Is Nothing Then Return 0
         ' GetSize is halved and CInt rounds half to even. A size of 100 gives 50, 101 gives
         ' 50, and 103 gives 52.
         Dim nFieldLen As Integer = CInt(fd.GetSize / 2)

@@ -126,6 +126,11 @@ LocalErr:
             End Try
             Return True
         Catch ex As Exception
+            ' The temporary shortcut is not left behind when the history could not be saved.
+            Try
+                If HistoryAttachmentPath.Length > 3 AndAlso File.Exists(HistoryAttachmentPath) Then File.Delete(HistoryAttachmentPath)
+            Catch ex2 As Exception
+            End Try
             Return False
         End Try
     End Function
@@ -241,6 +246,8 @@ LocalErr:
                 Exit For
             End If
         Next
+        ' The named record manager organizes the activity.
+        If Not MyCDG Is Nothing Then NewActivityTemplate.Organizer = MyCDG
         NewActivityTemplate.Details = Details
 
         ' Save the Template
@@ -281,6 +288,7 @@ LocalErr:
                     Exit For
                 End If
             Next
+            If Not MyCDG Is Nothing Then NewActivityTemplate.Organizer = MyCDG
             ' Details that are empty or only whitespace are not written, so the template keeps its
             ' own default.
             If GStr(Details).Trim.Length > 0 Then
@@ -423,10 +431,10 @@ LocalErr:
                 ' Characters that Windows rejects in file names are stripped, except the
                 ' backslash. Example: "a/b:c?.pdf" becomes "abc.pdf" under the temp folder.
                 Dim TempFileNamePath As String = (Path.GetTempPath() & "\" & FileName.ToString.Replace(":", "").Replace("*", "").Replace("?", "").Replace("""", "").Replace("<", "").Replace(">", "").Replace("|", "").Replace("/", "")).Replace("\\", "\")
-                ' The last four characters are split off as the extension, which fits a dot plus
-                ' three letters. Example: "C:\Temp\report.pdf" gives "C:\Temp\report" and ".pdf".
-                Dim TempFileNamePart As String = Mid(TempFileNamePath, 1, Len(TempFileNamePath) - 4)
-                Dim TempExtensionPart As String = Mid(TempFileNamePath, Len(TempFileNamePath) - 3, 4)
+                ' The extension is split off at its dot. Example: "C:\Temp\report.docx" gives
+                ' "C:\Temp\report" and ".docx".
+                Dim TempFileNamePart As String = Mid(TempFileNamePath, 1, Len(TempFileNamePath) - Len(Path.GetExtension(TempFileNamePath)))
+                Dim TempExtensionPart As String = Path.GetExtension(TempFileNamePath)
                 Dim Counter As Integer = 0
                 ' Existing temp files are never overwritten. Later copies become "report - 1.pdf",
                 ' "report - 2.pdf" and so on until a free name is found.
@@ -493,6 +501,8 @@ LocalErr:
                 Exit For
             End If
         Next
+        ' The named record manager organizes the activity.
+        If Not MyCDG Is Nothing Then NewActivityTemplate.Organizer = MyCDG
         NewActivityTemplate.Details = Details
 
         ' Save the Template
@@ -579,6 +589,13 @@ LocalErr:
                     Exit For
                 End If
             Next
+
+            ' The record manager organizes the activity (ScheduledFor below may take its place as
+            ' organizer) and is set as its record manager.
+            If Not MyCDG Is Nothing Then
+                NewActivityTemplate.Organizer = MyCDG
+                NewActivityTemplate.SetCreateUserID(RecordUserID)
+            End If
 
             ' I am putting this here incase I need a different organizer other then the Record Manager
             If Not ScheduledForCDG Is Nothing Then

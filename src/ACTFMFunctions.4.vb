@@ -205,10 +205,10 @@ Partial Public Module ACTFMFunctions
                         NameTail = Mid(Name, InStr(Name, ":") + 1, Len(Name)) & vbCrLf
                         Name = Mid(Name, 1, InStr(Name, ":") - 1)
                     Else
+                        ' With no separator, the text past the first 65 characters plus a CRLF
+                        ' becomes NameTail.
+                        NameTail = Mid(Name, 66) & vbCrLf
                         Name = Mid(Name, 1, 65)
-                        ' With no separator, NameTail is the truncated name itself, with no CRLF,
-                        ' so the details start with it.
-                        NameTail = Name
                     End If
                 Catch ex As Exception
                     ' If splitting fails, the name is cut at the last space within the first 65
@@ -390,9 +390,12 @@ Partial Public Module ACTFMFunctions
                             End If
                         Next
                         ' This uses RManager.ID, so if the user lookup threw and RManager is
-                        ' Nothing, this fallback throws and goes to the message boxes below.
-                        tempNote = ACTFM.Notes.CreateNote(tempNoteType, NameTail & Details, Now(), MakeItPrivate, _
-                                                          ACTFM.Contacts.GetContactAsContactList(Contact), Groups, Companies, ACTFM.Opportunities.GetOpportunityAsOpportunityList(Opp), Nothing, RManager.ID, RManager.ID)
+                        ' Nothing, the note is not made; the fields below are still set and saved.
+                        Try
+                            tempNote = ACTFM.Notes.CreateNote(tempNoteType, NameTail & Details, Now(), MakeItPrivate, _
+                                                              ACTFM.Contacts.GetContactAsContactList(Contact), Groups, Companies, ACTFM.Opportunities.GetOpportunityAsOpportunityList(Opp), Nothing, RManager.ID, RManager.ID)
+                        Catch ex4 As Exception
+                        End Try
 
                         Opp.OpenDate = OpenDate
                         Opp.Probability = Probability
@@ -555,6 +558,12 @@ Partial Public Module ACTFMFunctions
                 ' The open date is set again after creation, because the minimal overload takes
                 ' none.
                 Opp.OpenDate = OpenDate
+            Catch ex As Exception
+            End Try
+            Try
+                ' Saves the products and the fields set after creation. A failed save is ignored,
+                ' and Opp is still returned.
+                Opp.Update()
             Catch ex As Exception
             End Try
             '---------Set the remaining fields---------

@@ -117,6 +117,11 @@ Partial Public Module ACTFMFunctions
         End Try
         ' OpenDate is always set to the current time, whatever the other inputs.
         ACTOpportunity.OpenDate = Date.Now()
+        Try
+            ' Saves the manager, amount and open date set after creation.
+            ACTOpportunity.Update()
+        Catch ex As Exception
+        End Try
         Return ACTOpportunity
     End Function
 

@@ -147,7 +147,7 @@ eh:
 
     Dim cCompany As Company
 
-    If Not cList Is Nothing And cList.Count > 0 Then
+    If Not cList Is Nothing AndAlso cList.Count > 0 Then
       cCompany = DirectCast(cList(0), Company)
       ACTGetCompany = cCompany
     Else
@@ -276,12 +276,12 @@ eh:
 
                 WhatInfo = "Setting lCriteria(" & i & ")"
 
-                ' An empty value turns a value comparison into DoesNotContainData. For example,
-                ' Equal with "" finds companies whose field is empty. This writes into the
-                ' caller's SearchType array.
+                ' An empty value turns a value comparison into DoesNotContainData, or NotEqual into
+                ' ContainsData. For example, Equal with "" finds companies whose field is empty.
+                ' This writes into the caller's SearchType array.
                 If SearchType(i) = OperatorEnum.ContainsData Or SearchType(i) = OperatorEnum.DoesNotContainData Or FieldValue(i) = "" Then
                     MyFieldValue = ValueEnum.Nothing
-                    If SearchType(i) <> OperatorEnum.ContainsData And SearchType(i) <> OperatorEnum.DoesNotContainData Then SearchType(i) = OperatorEnum.DoesNotContainData
+                    If SearchType(i) <> OperatorEnum.ContainsData And SearchType(i) <> OperatorEnum.DoesNotContainData Then SearchType(i) = If(SearchType(i) = OperatorEnum.NotEqual, OperatorEnum.ContainsData, OperatorEnum.DoesNotContainData)
                 Else
                     MyFieldValue = FieldValue(i)
                 End If

@@ -32,7 +32,7 @@ Partial Public Module ACTFMFunctions
         lCriteria = {New Act.Framework.Lookups.Criteria(, , , cCol, SearchType, FieldValue)}
         cLook = ACTFM.Lookups.LookupContactsReplace(lCriteria, True, True)
         cList = cLook.GetContacts()
-        If cList Is Nothing = False And cList.Count > 0 Then
+        If cList Is Nothing = False AndAlso cList.Count > 0 Then
             ' Only the first contact in the list is returned.
             Return cList.Item(0)
         Else
@@ -65,6 +65,7 @@ Error_Handler:
         ' happened.
         myMessage = "For i = 0 to FieldName.Length - 1 (" & FieldName.Length - 1 & ")"
         For i = 0 To FieldName.Length - 1
+            cCol = Nothing
             ' Secondary fields are matched by display name, ignoring case, against the secondary
             ' lookup columns.
             If IsInStr(FieldName(i), "Secondary") = False Then
@@ -100,11 +101,13 @@ Error_Handler:
                 End If
             End If
 
-            ' A Nothing or empty string value becomes a null test, or an empty-string test when
-            ' the caller asked for IsEmptyString. SearchType is not otherwise used for these
-            ' values.
+            ' A Nothing or empty string value becomes a null test, an empty-string test when
+            ' the caller asked for IsEmptyString, or a has-data test for NotEqual. SearchType is
+            ' not otherwise used for these values.
             If FieldValue(i) Is Nothing OrElse (TypeOf FieldValue(i) Is String AndAlso CStr(FieldValue(i)) = "") Then
-                If SearchType <> Act.Framework.Lookups.OperatorEnum.IsEmptyString Then
+                If SearchType = Act.Framework.Lookups.OperatorEnum.NotEqual Then
+                    lCriteria(i) = New Act.Framework.Lookups.Criteria(JoiningOperator, , , cCol, Act.Framework.Lookups.OperatorEnum.ContainsData, Act.Framework.Lookups.ValueEnum.ContainsData)
+                ElseIf SearchType <> Act.Framework.Lookups.OperatorEnum.IsEmptyString Then
                     lCriteria(i) = New Act.Framework.Lookups.Criteria(JoiningOperator, , , cCol, Act.Framework.Lookups.OperatorEnum.IsNull, Act.Framework.Lookups.ValueEnum.IsEmptyString)
                 Else
                     lCriteria(i) = New Act.Framework.Lookups.Criteria(JoiningOperator, , , cCol, Act.Framework.Lookups.OperatorEnum.IsEmptyString, Act.Framework.Lookups.ValueEnum.IsEmptyString)
@@ -121,7 +124,7 @@ Error_Handler:
         cList = cLook.GetContacts
 
         myMessage = "Making sure that cList isn't nothing, and is longer than 0 elements"
-        If cList Is Nothing = False And cList.Count > 0 Then
+        If cList Is Nothing = False AndAlso cList.Count > 0 Then
             cCon = cList.Item(0)
 
             myMessage = Nothing
@@ -283,6 +286,7 @@ Error_Handler:
             myMessage = "Doing the for i = 0 stuff"
             For i = 0 To FieldName.Length - 1
                 Dim myFieldValue As Object
+                cCol = Nothing
                 myMessage = "Getting MyFieldName and MyTableName for passed value:  " & General.GStr(FieldName(i))
                 ' A blank field name anywhere aborts the whole lookup and returns Nothing, even if
                 ' earlier criteria were already built.
@@ -310,10 +314,10 @@ Error_Handler:
                         myFieldValue = Act.Framework.Lookups.ValueEnum.IsEmptyString
                     ElseIf General.GStr(FieldValue(i)).Trim.Length = 0 Then
                         myFieldValue = Act.Framework.Lookups.ValueEnum.IsEmptyString
-                        ' Blank values become an IsNull test unless IsEmptyString was asked for.
-                        ' The change is written into the caller's SearchType array, because an
-                        ' array passed ByVal still shares its elements.
-                        If SearchType(i) <> Act.Framework.Lookups.OperatorEnum.IsEmptyString Then SearchType(i) = Act.Framework.Lookups.OperatorEnum.IsNull
+                        ' Blank values become an IsNull test unless IsEmptyString was asked for, or a
+                        ' ContainsData test for NotEqual. The change is written into the caller's
+                        ' SearchType array, because an array passed ByVal still shares its elements.
+                        If SearchType(i) <> Act.Framework.Lookups.OperatorEnum.IsEmptyString Then SearchType(i) = If(SearchType(i) = Act.Framework.Lookups.OperatorEnum.NotEqual, Act.Framework.Lookups.OperatorEnum.ContainsData, Act.Framework.Lookups.OperatorEnum.IsNull)
                     Else
                         If cFD Is Nothing = False Then
                             If cFD.ACTFieldType = Act.Framework.Database.FieldDataType.Boolean Then

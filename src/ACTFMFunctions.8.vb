@@ -171,8 +171,8 @@ Partial Public Module ACTFMFunctions
             End If
 
             ' Every earlier criterion is joined with Or, so the last slot gets None to end the
-            ' chain.
-            MyOper(MyOper.Length - 1) = LogicalOperator.None
+            ' chain. With no addresses there are no slots, and the lookup finds no one.
+            If MyOper.Length > 0 Then MyOper(MyOper.Length - 1) = LogicalOperator.None
 
             MyContacts = ACTGetContacts(MyArray.ToArray, MyValue.ToArray(), MyOper, SearchType, bX, bY)
             ACTGetContactsByEmail = MyContacts

@@ -390,11 +390,12 @@ L0:
                         End If
                     End If
                 End If
-                ' An empty or Nothing value switches SearchType(i) to 101 unless it is 100. This
-                ' change is written back into the caller's array. Only text can be empty, so a
-                ' yes/no, number or date value is not compared with "" (that would throw).
+                ' An empty or Nothing value switches SearchType(i) to 101 unless it is 100, or to 100
+                ' when it is NotEqual (4). This change is written back into the caller's array.
+                ' Only text can be empty, so a yes/no, number or date value is not compared with ""
+                ' (that would throw).
                 If (FieldValue(i) Is Nothing OrElse (TypeOf FieldValue(i) Is String AndAlso CStr(FieldValue(i)) = "")) And (Not SearchType(i) = 100) Then
-                    SearchType(i) = 101
+                    SearchType(i) = If(SearchType(i) = 4, 100, 101)
                     v = CType(100, Act.Framework.Lookups.ValueEnum)
                 ElseIf SearchType(i) = 100 Then
                     v = CType(100, Act.Framework.Lookups.ValueEnum)

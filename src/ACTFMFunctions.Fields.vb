@@ -64,7 +64,8 @@ Partial Public Module ACTFMFunctions
         Cached.TableName = CType(Descriptor.TableName, String)
         Dim SchemaKind As EntityType
         If [Enum].TryParse(Kind, True, SchemaKind) Then
-            ' ACTGetFieldLength throws when the schema does not list the field; the length stays 0.
+            ' ACTGetFieldLength gives 0 when the schema does not list the field; should it throw, the
+            ' length stays 0 too.
             Try
                 Cached.Length = ACTGetFieldLength(Cached.DisplayName, SchemaKind)
             Catch ex As Exception

@@ -332,7 +332,7 @@ Partial Public Module ACTFMFunctions
 
     If ThisContact.Fields IsNot Nothing Then
       For i = 0 To ThisContact.FieldCount() - 1
-        MsgBox("SetData(MyContact, " & ThisContact.Fields(i) & ", " & ThisContact.Values(i) & ")")
+        Debug.WriteLine("SetData(MyContact, " & ThisContact.Fields(i) & ", " & ThisContact.Values(i) & ")")
         Try
           ' Field names "Contact" and "FullName", in any case, go to FullName instead of SetData.
           ' This loop runs after the standard fields, so a value here overrides the name built

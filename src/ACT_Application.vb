@@ -429,9 +429,9 @@ ErrHandler:
     Public Function ACTGetSelectedContacts() As Act.Framework.Contacts.ContactList
         Dim ctlWindow As Act.UI.IProvideSelectedContacts
 
-        ' When CurrentView is Nothing the cast gives Nothing, and the current contact is
-        ' returned through GetContactAsContactList.
-        ctlWindow = CType(ACTAPP.CurrentView, Act.UI.IProvideSelectedContacts)
+        ' When CurrentView is Nothing or has no selected contacts (a calendar view, say) the cast
+        ' gives Nothing, and the current contact is returned through GetContactAsContactList.
+        ctlWindow = TryCast(ACTAPP.CurrentView, Act.UI.IProvideSelectedContacts)
         If Not ctlWindow Is Nothing Then
             Return ctlWindow.GetSelectedContacts
         Else

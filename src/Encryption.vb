@@ -30,7 +30,8 @@ Module Encryption
         Dim EncryptorTransform As ICryptoTransform = RManaged.CreateEncryptor
         Dim ByteReturn() As Byte
         ByteReturn = EncryptorTransform.TransformFinalBlock(ByteContents, 0, ByteContents.Length)
-        Dim ReturnVal As String = ByteArrayToString(ByteReturn)
+        ' Code page 1252 gives every cipher byte its own character, so Decrypt gets the same bytes back.
+        Dim ReturnVal As String = System.Text.Encoding.GetEncoding(1252).GetString(ByteReturn)
         If ASCIISafe Then
             Return General.EncodeHex(ReturnVal)
         Else
@@ -49,7 +50,7 @@ Module Encryption
             If ASCIISafe Then
                 Input = General.DecodeHex(Input)
             End If
-            Dim ByteContents As Byte() = StringToByteArray(Input)
+            Dim ByteContents As Byte() = System.Text.Encoding.GetEncoding(1252).GetBytes(Input)
             RManaged.IV = IV
             RManaged.Key = Key
             Dim DecryptorTransform As ICryptoTransform = RManaged.CreateDecryptor
@@ -90,10 +91,13 @@ Module Encryption
                 ByteReturn = DecryptorTransform.TransformFinalBlock(ByteContents, 0, ByteContents.Length)
             Catch ex As Exception
                 Try
-                    ByteContents = StringToByteArray(General.ByteArrayToHexString(arrBytes))
+                    ' A file written ASCII-safe holds the cipher bytes as hex text.
+                    ByteContents = System.Runtime.Remoting.Metadata.W3cXsd2001.SoapHexBinary.Parse(ByteArrayToString(arrBytes)).Value
+                    ' A fresh decryptor: the failed attempt above leaves the first one mid-stream.
+                    DecryptorTransform = RManaged.CreateDecryptor
                     ByteReturn = DecryptorTransform.TransformFinalBlock(ByteContents, 0, ByteContents.Length)
                 Catch exx As Exception
-
+                    Throw
                 End Try
             End Try
             Return ByteReturn

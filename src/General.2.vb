@@ -88,9 +88,11 @@ Partial Public Module General
 
         If Input Is Nothing Then Return Nothing
         If Input Is DBNull.Value Then Return Nothing
-        ' Every integer width, Int64 included, is returned as an Integer through CInt.
-        If Type.Name = "Integer" Or Type.Name = "Int16" Or Type.Name = "Int32" Or Type.Name = "Int64" Then
+        ' The narrower integer widths are returned as an Integer through CInt, Int64 as a Long.
+        If Type.Name = "Integer" Or Type.Name = "Int16" Or Type.Name = "Int32" Then
             Return CInt(GVal(Input))
+        ElseIf Type.Name = "Int64" Then
+            Return CLng(GVal(Input))
         ElseIf Type.Name = "String" Then
             Return GStr(Input)
         ElseIf Type.Name = "Single" Or Type.Name = "Double" Or Type.Name = "Decimal" Then
@@ -113,16 +115,17 @@ Partial Public Module General
         If TypeOf Input Is DBNull Then Return False
         If TypeOf Input Is Boolean Then Return CBool(Input)
         If Input Is Nothing Then Return False
-        ' Zero and negative integers are False.
-        If TypeOf Input Is Integer Then
-            If CInt(Input) <= 0 Then
+        ' Zero and negative numbers of any numeric type are False.
+        If TypeOf Input Is Integer Or TypeOf Input Is Long Or TypeOf Input Is Short Or TypeOf Input Is Byte Or _
+            TypeOf Input Is Decimal Or TypeOf Input Is Double Or TypeOf Input Is Single Then
+            If CDbl(Input) <= 0 Then
                 Return False
             Else
                 Return True
             End If
         End If
 
-        ' Values with no Trim member throw here and return False; a Double 1.0 gives False.
+        ' Other values with no Trim member throw here and return False.
         Try
             If Input.Trim.ToString = "1" Then Return True
             ' These are prefix matches, so "yes please" and "TRUE-ish" count as True.

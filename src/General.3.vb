@@ -50,7 +50,7 @@ Partial Public Module General
                             Dim Value1 As Date = CType("1970-01-01 00:00:00", Date)
                             Dim Value2 As Date = Value1.AddSeconds(CDbl(InputValue))
                             Return Value2.ToLocalTime
-                        ElseIf Len(InputString) > 14 And Len(InputString) < 18 And Not IsInStr(InputString, "-") And Not IsInStr(InputString, ":") Then
+                        ElseIf Len(InputString) > 12 And Len(InputString) < 18 And Not IsInStr(InputString, "-") And Not IsInStr(InputString, ":") Then
                             Dim Value2 As Date = CType("1970-01-01 00:00:00", Date)
                             Dim Value1 As Date = Value2.AddMilliseconds(CDbl(InputValue))
                             Return Value1.ToLocalTime
@@ -61,21 +61,20 @@ Partial Public Module General
                             ' The day is only checked against 31, so "20200231" fails in the Date
                             ' conversion and the exception is swallowed.
                             If nYear > 1900 And nYear < 2100 And nMonth > 0 And nMonth < 13 And nDay > 0 And nDay < 32 Then
-                                ' ToLocalTime treats this midnight as UTC, so the date returned is
-                                ' moved by the local offset.
-                                Return (CType(nYear & "-" & nMonth & "-" & nDay, Date)).ToLocalTime
+                                ' A calendar date has no zone, so it is returned as it is.
+                                Return CType(nYear & "-" & nMonth & "-" & nDay, Date)
                             End If
                             nYear = CInt(Mid(InputString, 5, 4))
                             nMonth = CInt(Mid(InputString, 1, 2))
                             nDay = CInt(Mid(InputString, 3, 2))
                             If nYear > 1900 And nYear < 2100 And nMonth > 0 And nMonth < 13 And nDay > 0 And nDay < 32 Then
-                                Return (CType(nYear & "-" & nMonth & "-" & nDay, Date)).ToLocalTime
+                                Return CType(nYear & "-" & nMonth & "-" & nDay, Date)
                             End If
                             nYear = CInt(Mid(InputString, 5, 4))
                             nMonth = CInt(Mid(InputString, 3, 2))
                             nDay = CInt(Mid(InputString, 1, 2))
                             If nYear > 1900 And nYear < 2100 And nMonth > 0 And nMonth < 13 And nDay > 0 And nDay < 32 Then
-                                Return (CType(nYear & "-" & nMonth & "-" & nDay, Date)).ToLocalTime
+                                Return CType(nYear & "-" & nMonth & "-" & nDay, Date)
                             End If
                         ElseIf Len(InputString) = 12 Then
                             Dim nYear As Integer = CInt(Mid(InputString, 1, 4))
@@ -109,7 +108,7 @@ Partial Public Module General
                     Try
                         ' This expects "2012-04-23T18:25:43.511Z": the year at 1-4, month 6-7, day
                         ' 9-10, hour 12-13, minute 15-16, second 18-19 and milliseconds 21-23. The
-                        ' Z is dropped, so the value is not converted from UTC.
+                        ' Z marks UTC, so the value is converted to local time.
                         If InputString.Length = 24 Then
                             Dim Y As Integer = CInt(Mid(InputString, 1, 4))
                             Dim M As Integer = CInt(Mid(InputString, 6, 2))
@@ -118,7 +117,7 @@ Partial Public Module General
                             Dim N As Integer = CInt(Mid(InputString, 15, 2))
                             Dim S As Integer = CInt(Mid(InputString, 18, 2))
                             Dim MS As Integer = CInt(Mid(InputString, 21, 3))
-                            Return CType(Y.ToString("0000") & "-" & M.ToString("00") & "-" & D.ToString("00") & " " & H.ToString("00") & ":" & N.ToString("00") & ":" & S.ToString("00") & "." & MS.ToString("000"), Date)
+                            Return CType(Y.ToString("0000") & "-" & M.ToString("00") & "-" & D.ToString("00") & " " & H.ToString("00") & ":" & N.ToString("00") & ":" & S.ToString("00") & "." & MS.ToString("000"), Date).ToLocalTime
                         End If
                         ' This is the same layout without milliseconds. Other lengths leave this
                         ' branch and go to the plain conversion at the end.
@@ -129,7 +128,7 @@ Partial Public Module General
                             Dim H As Integer = CInt(Mid(InputString, 12, 2))
                             Dim N As Integer = CInt(Mid(InputString, 15, 2))
                             Dim S As Integer = CInt(Mid(InputString, 18, 2))
-                            Return CType(Y.ToString("0000") & "-" & M.ToString("00") & "-" & D.ToString("00") & " " & H.ToString("00") & ":" & N.ToString("00") & ":" & S.ToString("00"), Date)
+                            Return CType(Y.ToString("0000") & "-" & M.ToString("00") & "-" & D.ToString("00") & " " & H.ToString("00") & ":" & N.ToString("00") & ":" & S.ToString("00"), Date).ToLocalTime
                         End If
                     Catch
                     End Try

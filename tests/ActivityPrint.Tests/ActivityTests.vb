@@ -73,6 +73,10 @@ Public Class ActivityTests
             Assert.Equal(TheHost.Framework.Users.GetUser("pat").ID, Appt.Organizer.Key)
             Assert.Equal(TheHost.Framework.CurrentUser.MyRecord, Assert.Single(Appt.ActivityContacts).ID)
             Assert.Empty(Appt.CompanyLinks)
+            ' Without ScheduledFor the record manager (by name or logon) organizes it and is its record manager.
+            Assert.True(ActivityPrint.ACTCreateActivity(NoContacts, NoCompanies, NoGroups, Start, Start, NoType, "Follow up", RecordManager:="pat"))
+            Dim Pat = TheHost.Framework.Users.GetUser("pat").ID
+            Assert.Equal({Pat, Pat}, {Saved(TheHost)(1).Organizer.Key, Saved(TheHost)(1).CreateUserID})
         End Using
     End Sub
 
@@ -138,8 +142,8 @@ Public Class ActivityTests
             Dim Contacts = HistoryTests.People(TheHost, "Ann Lee", "Bob Ray")
             Dim Type = TheHost.Framework.Activities.GetActivityType("Call")
             Dim Recur As New ActivityRecurSpec()
-            Dim ID = ActivityPrint.ACTCreateActivity(Contacts(0), Start, Start, Type, "Id", "Hall", Details:="  ", RecurSpec:=Recur)
-            Assert.True(ActivityPrint.ACTCreateActivity(Contacts(1), Start, Start, Type, "One", False, True, 20, "Brief"))
+            Dim ID = ActivityPrint.ACTCreateActivity(Contacts(0), Start, Start, Type, "Id", "Hall", Details:="  ", RecordManager:="Pat Morgan", RecurSpec:=Recur)
+            Assert.True(ActivityPrint.ACTCreateActivity(Contacts(1), Start, Start, Type, "One", False, True, 20, "Brief", "Pat Morgan"))
             Assert.True(ActivityPrint.ACTCreateActivityWithUser(Contacts, Start, Start.AddHours(1), Type, "Both", True, False, 0, "All", "Pat Morgan"))
             Dim Acts = Saved(TheHost)
             Assert.Equal({"Id", "One", "Both"}, Acts.Select(Function(a) a.Regarding))
@@ -152,6 +156,8 @@ Public Class ActivityTests
             Assert.Equal(20, Acts(1).LeadMinutes)
             Assert.Equal(Contacts, Acts(2).ActivityContacts)
             Assert.Equal({Start.AddHours(1), True}, {Acts(2).OccurEndTime, Acts(2).IsTimeless})
+            ' The record manager named organizes each of them.
+            Assert.All(Acts, Sub(a) Assert.Equal(TheHost.Framework.Users.GetUser("pat").ID, a.Organizer.Key))
         End Using
     End Sub
 End Class

@@ -111,6 +111,9 @@ Public Class ApplicationTests
         Using TheHost As New Host()
             TheHost.Window.CurrentView = Nothing
             Assert.Equal({TheHost.Window.ApplicationState.CurrentContact}, ActivityPrint.ACTGetSelectedContacts())
+            ' So does a view without a contact selection.
+            TheHost.Window.CurrentView = New Act.UI.ActView("Calendar")
+            Assert.Equal({TheHost.Window.ApplicationState.CurrentContact}, ActivityPrint.ACTGetSelectedContacts())
             TheHost.Window.CurrentView = New Act.UI.ActView("Contact Detail")
             Dim Result As Object = "unset"
             Dim Texts = Host.Dismissed(Sub() Result = ActivityPrint.ACTGetSelectedActivity())

@@ -59,10 +59,13 @@ Public Class FieldTests
     <InlineData("Ann Lee", "Contact", "Bo Day", "Bo Day", "Bo", "", "Day")>
     <InlineData("Ann Lee", "Name Prefix", "Ms.", "Ms. Ann Lee", "Ann", "", "Lee")>
     <InlineData("Ann Lee", "Name Suffix", "Jr", "Ann Lee Jr", "Ann", "", "Lee")>
+    <InlineData("Al Alvarez", "First Name", "Bo", "Bo Alvarez", "Bo", "", "Alvarez")>
+    <InlineData("Jo Li PhD", "Middle Name", "B", "Jo B Li PhD", "Jo", "B", "Li")>
+    <InlineData("Ann Marie Lee", "Middle Name", Nothing, "Ann Lee", "Ann", "", "Lee")>
     Public Sub SetDataRebuildsTheFullNameFromItsParts(ByVal FullName As String, ByVal Field As String, ByVal Data As String, ByVal NewFullName As String, ByVal First As String, ByVal Middle As String, ByVal Last As String)
         Using TheHost As New Host()
             Dim Contact = NewContact(FullName)
-            ActivityPrint.SetData(Contact, Field, Data)
+            Assert.Empty(Host.Dismissed(Sub() ActivityPrint.SetData(Contact, Field, Data)))
             Assert.Equal(New Object() {NewFullName, First, Middle, Last}, {Stored(Contact, "Contact"), Stored(Contact, "First Name"), Stored(Contact, "Middle Name"), Stored(Contact, "Last Name")})
         End Using
     End Sub
@@ -119,7 +122,7 @@ Public Class FieldTests
     End Sub
 
     <Fact>
-    Public Sub ABlankFieldNameChangesNothingAndAnUnknownOneIsReported()
+    Public Sub ABlankOrUnknownFieldNameChangesNothingAndANearOneIsFoundAgain()
         Using TheHost As New Host()
             Dim Ann = NewContact("Ann Lee", "Boston")
             Dim Before = Ann.Values.ToList()
@@ -127,11 +130,16 @@ Public Class FieldTests
             ActivityPrint.SetData(Ann, "   ", "x")
             Assert.Equal(Before, Ann.Values.ToList())
             Assert.Null(ActivityPrint.GetData(Ann, ""))
-            Dim Thrown As Exception = Nothing
-            Dim Boxes = Host.Dismissed(Sub() Thrown = Record.Exception(Sub() ActivityPrint.SetData(Ann, "Shoe Size", "9")))
-            Assert.StartsWith("Error running SetData.  Error occurred while Getting the field object for field ""Shoe Size"".", Thrown.Message)
-            Assert.StartsWith("Location: Getting the field object for field ""Shoe Size"".", Assert.Single(Boxes))
+            Assert.Empty(Host.Dismissed(Sub() ActivityPrint.SetData(Ann, "Shoe Size", "9")))
             Assert.Equal(Before, Ann.Values.ToList())
+            ' A name found only by the wider search ("Fax" for "Fax Phone") is written there, on a
+            ' secondary contact too.
+            ActivityPrint.SetData(Ann, "Fax", "555-0199")
+            Assert.Equal("555-0199", Stored(Ann, "Fax Phone"))
+            TheHost.Framework.Store.FieldsOf("SecondaryContact").Add(New Act.Framework.Contacts.ContactFieldDescriptor() With {.DisplayName = "Mobile Phone", .ColumnName = "CELL", .TableName = "TBL_SECONDARYCONTACT", .ACTFieldType = FieldDataType.Phone, .Length = 32, .Kind = "SecondaryContact"})
+            Dim Secondary As New Act.Framework.Contacts.SecondaryContact(TheHost.Framework.Store, Ann)
+            ActivityPrint.SetData(Secondary, "Mobile", "555-0198")
+            Assert.Equal("555-0198", Stored(Secondary, "Mobile Phone"))
         End Using
     End Sub
 
@@ -143,10 +151,12 @@ Public Class FieldTests
             Using TheHost As New Host()
                 Dim Ann = NewContact("Ann Lee", "Boston")
                 Dim Created = Stored(Ann, "Create Date")
-                ' The ID needs no server; a field read finds none and comes back empty.
+                ' The ID needs no server; a field read fails: Nothing, with the error shown unless Silent.
                 Assert.Equal(Ann.ID.ToString(), ActivityPrint.GetDataNow(Ann, "ID"))
-                Assert.Equal("", ActivityPrint.GetDataNow(Ann, "City"))
-                Assert.Null(ActivityPrint.GetDataNow(Ann, "City", ReturnString:=False))
+                Dim Read As Object = ""
+                Assert.StartsWith("GetData:  ", Assert.Single(Host.Dismissed(Sub() Read = ActivityPrint.GetDataNow(Ann, "City"))))
+                Assert.Null(Read)
+                Assert.Null(ActivityPrint.GetDataNow(Ann, "City", Silent:=True))
                 Dim Thrown As Exception = Nothing
                 Dim Boxes = Host.Dismissed(Sub() Thrown = Record.Exception(Sub() ActivityPrint.SetData(Ann, "Create Date", #5/6/2020#)))
                 Assert.StartsWith("Error running SetData.  Error occurred while Checking for special fields - fieldname: Create Date", Thrown.Message)
@@ -164,6 +174,7 @@ Public Class FieldTests
             Assert.Equal({"ZIP", "ADDRESS1", "FAX_PHONE"}, {ActivityPrint.ACTGetDBFieldName("Zip Code", "Contact"), ActivityPrint.ACTGetDBFieldName("Address1", "Contact"), ActivityPrint.ACTGetDBFieldName("Fax Phone", "Company")})
             Assert.Equal({"TBL_CONTACT", "TBL_SECONDARYCONTACT", "TBL_OPPORTUNITY"}, {ActivityPrint.ACTGetDBTableName("E-mail", "Contact"), ActivityPrint.ACTGetDBTableName("EMAIL", "SecondaryContact"), ActivityPrint.ACTGetDBTableName("Opportunity Field 3", "Opportunity")})
             Assert.Null(ActivityPrint.ACTGetDBFieldName("Shoe Size", "Contact"))
+            Assert.Equal(0, ActivityPrint.ACTGetFieldLength("Shoe Size", ActivityPrint.EntityType.Contact))
             Dim City = ActivityPrint.ACTGetDBFieldObject("CITY", "Company")
             Assert.Same(TheHost.Framework.Companies.GetCompanyFieldDescriptors().Single(Function(f) f.DisplayName = "City"), City)
             Assert.Same(TheHost.Framework.Opportunities.GetFieldDescriptors().Single(Function(f) f.ColumnName = "USER3"), ActivityPrint.ACTGetDBFieldObject("Opportunity Field 3", "Opportunity"))
@@ -195,20 +206,34 @@ Public Class FieldTests
         End Using
     End Sub
 
-    ''' <summary>GDate's only job path, SetData "Create Date", needs the SQL connection first, so GDate is called itself.</summary>
+    ''' <summary>GDate's only job path, SetData "Create Date", needs the SQL connection first, so GDate is called itself,
+    ''' on a machine west of UTC: a calendar date stays that day; Unix seconds and milliseconds and the ISO "Z" form are UTC.</summary>
     <Fact>
     Public Sub GDateReadsItsDateFormats()
-        Dim Local = Function(D As Date) D.ToLocalTime()
-        Dim Cases As New Dictionary(Of Object, Date) From {
-            {"20200506", Local(#5/6/2020#)}, {"05062020", Local(#5/6/2020#)}, {"31122020", Local(#12/31/2020#)},
-            {"1000000000", Local(#9/9/2001 1:46:40 AM#)}, {"202005061530", #5/6/2020 3:30:00 PM#},
-            {"2020-05-06 15:30", #5/6/2020 3:30:00 PM#}, {"2020-05-06 15:30:45", #5/6/2020 3:30:45 PM#}, {"2020/05/06 03:30 PM", #5/6/2020 3:30:00 PM#},
-            {"2020-05-06T15:30:45Z", #5/6/2020 3:30:45 PM#}, {"2020-05-06T15:30:45.123Z", #5/6/2020 3:30:45 PM#.AddMilliseconds(123)},
-            {#5/6/2020#, #5/6/2020#}, {"", Nothing}, {DBNull.Value, Nothing}, {"no date", Nothing}}
-        For Each Item In Cases
-            Assert.Equal(Item.Value, ActivityPrint.General.GDate(Item.Key))
-        Next
-        Assert.Equal(Nothing, ActivityPrint.General.GDate(Nothing))
+        Dim Zone = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "America/New_York")
+        TimeZoneInfo.ClearCachedData()
+        Try
+            Dim Local = Function(D As Date) D.ToLocalTime()
+            Dim Cases As New Dictionary(Of Object, Date) From {
+                {"20200506", #5/6/2020#}, {"05062020", #5/6/2020#}, {"31122020", #12/31/2020#},
+                {"1000000000", Local(#9/9/2001 1:46:40 AM#)}, {"1588779045000", Local(#5/6/2020 3:30:45 PM#)}, {"202005061530", #5/6/2020 3:30:00 PM#},
+                {"2020-05-06 15:30", #5/6/2020 3:30:00 PM#}, {"2020-05-06 15:30:45", #5/6/2020 3:30:45 PM#}, {"2020/05/06 03:30 PM", #5/6/2020 3:30:00 PM#},
+                {"2020-05-06T15:30:45Z", Local(#5/6/2020 3:30:45 PM#)}, {"2020-05-06T15:30:45.123Z", Local(#5/6/2020 3:30:45 PM#.AddMilliseconds(123))},
+                {#5/6/2020#, #5/6/2020#}, {"", Nothing}, {DBNull.Value, Nothing}, {"no date", Nothing}}
+            For Each Item In Cases
+                Assert.Equal(Item.Value, ActivityPrint.General.GDate(Item.Key))
+            Next
+            Assert.Equal(Nothing, ActivityPrint.General.GDate(Nothing))
+        Finally
+            Environment.SetEnvironmentVariable("TZ", Zone)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GTypeKeepsAnInt64BeyondTheIntegerRange()
+        Assert.Equal(3000000000L, ActivityPrint.General.GType("3000000000", GetType(Long)))
     End Sub
 
     <Fact>

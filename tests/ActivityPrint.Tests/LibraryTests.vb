@@ -1,3 +1,4 @@
+Imports System.IO
 Imports Act.Framework.PickLists
 Imports Xunit
 
@@ -19,6 +20,22 @@ Public Class LibraryTests
             Assert.Equal(2, Empty.Columns.Count)
             Assert.Equal(0, Empty.Rows.Count)
         End Using
+    End Sub
+
+    ''' <summary>The encryption helpers, which no job calls yet: text and files read back what was written.</summary>
+    <Fact>
+    Public Sub EncryptedTextAndFilesReadBack()
+        Dim Plain = "Ann Lee, 555-0101"
+        Assert.Equal(Plain, ActivityPrint.Encryption.Decrypt(ActivityPrint.Encryption.Encrypt(Plain)))
+        Assert.Equal(Plain, ActivityPrint.Encryption.Decrypt(ActivityPrint.Encryption.Encrypt(Plain, True), True))
+        Dim FilePath = Path.GetTempFileName()
+        Try
+            Dim Contents = Text.Encoding.UTF8.GetBytes(Plain)
+            Assert.True(ActivityPrint.Encryption.WriteEncryptedFile(FilePath, Contents, True))
+            Assert.Equal(Contents, ActivityPrint.Encryption.ReadEncryptedFile(FilePath))
+        Finally
+            File.Delete(FilePath)
+        End Try
     End Sub
 
     <Fact>

@@ -134,8 +134,14 @@ Public Class LookupTests
             SeedContacts()
             SeedCompanies()
             SeedGroups()
-            ' Contacts: a blank value is a test for an empty field, whatever the operator.
+            ' Contacts: a blank value is a test for an empty field, whatever the operator but NotEqual, which tests for data.
             Dim Ops = {OperatorEnum.Contains, OperatorEnum.EqualTo}
+            Assert.Equal("Ann Lee,Bob Stone,Dana Cole", Names(ActivityPrint.ACTGetContacts({"E-mail"}, {""}, {EndOp}, {OperatorEnum.NotEqual}, {0}, {0})))
+            Assert.Equal("Bob Stone", ActivityPrint.ACTGetContact({"E-mail", "City"}, {"", "Boston"}, AndOp, OperatorEnum.NotEqual).FullName)
+            ' A blank value for a name that is no field is an error, not a test of the field before it.
+            Dim Unknown As Object = "unset"
+            Assert.StartsWith("ACTGetContacts:  ", Assert.Single(Host.Dismissed(Sub() Unknown = ActivityPrint.ACTGetContacts({"City", "Shoe Size"}, {"Boston", ""}, {AndOp, EndOp}, {OperatorEnum.EqualTo, OperatorEnum.EqualTo}, {0, 0}, {0, 0}))))
+            Assert.Null(Unknown)
             Assert.Equal("Carl Lee", Names(ActivityPrint.ACTGetContacts({"E-mail", "City"}, {"", "Boston"}, {AndOp, EndOp}, Ops, {0, 0}, {0, 0})))
             Assert.Equal("Carl Lee", Names(ActivityPrint.ACTGetContacts({"E-mail", "City"}, {Nothing, "Boston"}, {AndOp, EndOp}, {OperatorEnum.IsEmptyString, OperatorEnum.EqualTo}, {0, 0}, {0, 0})))
             Assert.Equal("Carl Lee", ActivityPrint.ACTGetContact({"E-mail", "City"}, {"", "Boston"}).FullName)
@@ -143,6 +149,7 @@ Public Class LookupTests
             ' Companies: a blank value means the field has no data; the data tests ignore the value.
             Assert.Equal("Midway,Zeta Corp", Names(ActivityPrint.ACTGetCompanies({"Phone", "City"}, {"", "Boston"}, {AndOp, EndOp}, {OperatorEnum.Equal, OperatorEnum.Equal}, {0, 0}, {0, 0})))
             Assert.Equal("Acme", Names(ActivityPrint.ACTGetCompanies({"Phone"}, {"x"}, {EndOp}, {OperatorEnum.ContainsData}, {0}, {0})))
+            Assert.Equal("Acme", Names(ActivityPrint.ACTGetCompanies({"Phone"}, {""}, {EndOp}, {OperatorEnum.NotEqual}, {0}, {0})))
             Assert.Equal("Acme", Names(ActivityPrint.ACTGetCompanies("Phone", "x", OperatorEnum.ContainsData)))
             Assert.Equal("Zeta Corp,Midway", Names(ActivityPrint.ACTGetCompanies("Phone", "555-0200", OperatorEnum.DoesNotContainData)))
             ' Groups: a blank value tests for no data, unless Contains Data was asked for.
@@ -191,6 +198,8 @@ Public Class LookupTests
             Assert.Equal("Bob Stone", Names(ActivityPrint.ACTGetContactsByEmail(Addresses, True, False, False)))
             Assert.Equal("Bob Stone,Carl Lee", Names(ActivityPrint.ACTGetContactsByEmail(Addresses, True, False, True)))
             Assert.Equal("Ann Lee,Carl Lee", Names(ActivityPrint.ACTGetContactsByEmail(New ArrayList({"ann@x.com", "carl.pa@x.com"}), True, False, True)))
+            ' No address finds no one.
+            Assert.Empty(ActivityPrint.ACTGetContactsByEmail(Nothing, True, False, False))
             ' "Secondary ..." and "Any ..." columns in the grouped form.
             Assert.Equal("Dana Cole", Names(ActivityPrint.ACTGetContacts({"Secondary E-mail", "City"}, {"bob", "Austin"}, {AndOp, EndOp}, {OperatorEnum.Contains, OperatorEnum.EqualTo}, {0, 0}, {0, 0})))
             Assert.Equal("Bob Stone", Names(ActivityPrint.ACTGetContacts({"Any Phone"}, {"555-0102"}, {EndOp}, {OperatorEnum.EqualTo}, {0}, {0})))

@@ -73,7 +73,7 @@ Public Class OpportunityTests
     <InlineData("Quick deal-", "Quick deal", "D")>
     <InlineData("Annual maintenance contract for the northern region warehouses - renewal of 2024", "Annual maintenance contract for the northern region warehouses ", " renewal of 2024" & vbCrLf & "D")>
     <InlineData("Annual maintenance contract for the northern region warehouses: renewal of 2024", "Annual maintenance contract for the northern region warehouses", " renewal of 2024" & vbCrLf & "D")>
-    <InlineData("abcdefghijabcdefghijabcdefghijabcdefghijabcdefghijabcdefghijabcdefghij", "abcdefghijabcdefghijabcdefghijabcdefghijabcdefghijabcdefghijabcde", "abcdefghijabcdefghijabcdefghijabcdefghijabcdefghijabcdefghijabcdeD")>
+    <InlineData("abcdefghijabcdefghijabcdefghijabcdefghijabcdefghijabcdefghijabcdefghij", "abcdefghijabcdefghijabcdefghijabcdefghijabcdefghijabcdefghijabcde", "fghij" & vbCrLf & "D")>
     Public Sub NameIsDefaultedTrimmedOrSplitIntoTheDetails(ByVal Name As String, ByVal ExpectedName As String, ByVal ExpectedDetails As String)
         Using TheHost As New Host()
             Dim Opp = Create(Name)
@@ -150,8 +150,9 @@ Public Class OpportunityTests
                            Dim Found = ActivityPrint.ACTGetOpportunities({"Reason"}, {Value}, {LogicalOperator.None}, Ops, {0}, {0})
                            Return Tuple.Create(Names(Found), Ops(0))
                        End Function
-            ' An empty value turns the operator into "does not contain data", in the caller's array too.
+            ' An empty value turns the operator into "does not contain data" (NotEqual into "contains data"), in the caller's array too.
             Assert.Equal(Tuple.Create("B,C", CType(101, OperatorEnum)), Find("", OperatorEnum.Equal))
+            Assert.Equal(Tuple.Create("A", CType(100, OperatorEnum)), Find(Nothing, OperatorEnum.NotEqual))
             Assert.Equal(Tuple.Create("A", CType(100, OperatorEnum)), Find("ignored", CType(100, OperatorEnum)))
             Assert.Equal(Tuple.Create("B,C", CType(101, OperatorEnum)), Find("ignored", CType(101, OperatorEnum)))
             Assert.Null(ActivityPrint.ACTGetOpportunities({" "}, {"x"}, {LogicalOperator.None}, {OperatorEnum.Equal}, {0}, {0}))
@@ -171,6 +172,8 @@ Public Class OpportunityTests
                                             ' A yes/no value becomes True/False, also in the caller's array.
                                             Assert.Equal("A", Find("Private", YesNo, OperatorEnum.Equal))
                                             Assert.Equal(ValueEnum.True, YesNo(0))
+                                            ' A number from a database column: 1 is yes, whatever its type.
+                                            Assert.Equal("A", Find("Private", {1L}, OperatorEnum.Equal))
                                             Assert.Equal("B", Find("Probability", {50}, OperatorEnum.GreaterThan))
                                             ' A date is sent without its time, so 9:00 on the day matches 8:00.
                                             Assert.Equal("B", Find("Open Date", {#5/2/2024 9:00:00 AM#}, OperatorEnum.Equal))

@@ -38,7 +38,8 @@ Public Class RecordTests
             Data.Values.AddRange({"CEO", "Bob"})
             Dim Created As Contact = Nothing
             Dim Shown = Host.Dismissed(Sub() Created = ActivityPrint.ACTCreateContact(Data))
-            Assert.Equal({"SetData(MyContact, Title, CEO)", "SetData(MyContact, Referred By, Bob)"}, Shown)
+            ' No dialog stops an unattended import.
+            Assert.Empty(Shown)
             Assert.Contains(Created, TheHost.Framework.Store.RecordsOf("Contact"))
             Assert.Equal({"Ann Lee", "Ann", "Lee"}, {Created.FullName, Created.FirstName, Created.LastName})
             Dim Fields = TheHost.Framework.Contacts
@@ -62,7 +63,7 @@ Public Class RecordTests
             Other.Values.Add("Cy Dunn")
             Dim Made As New List(Of Contact)
             Dim Shown = Host.Dismissed(Sub() Made.AddRange(From d In {Whole, FirstOnly, Custom, Other} Select ActivityPrint.ACTCreateContact(d)))
-            Assert.Contains("SetData(MyContact, Nickname, Bobo)", Shown)
+            Assert.Empty(Shown)
             Assert.Equal({"Dr. Ann Lee", "Ann", "Bo Chen", "Cy Dunn"}, Made.Select(Function(c) c.FullName))
             Assert.Equal({"Bo", "Chen"}, {Made(2).FirstName, Made(2).LastName})
             Assert.Equal({"CTO", "Denver"}, Texts(Made(2), "TITLE", "CITY"))
@@ -91,9 +92,9 @@ Public Class RecordTests
         End Using
     End Sub
 
-    ''' <summary>A custom field that cannot be written stops ACTCreateCompany / ACTCreateGroup before the record is saved.</summary>
+    ''' <summary>A custom field that the record kind does not have is skipped; the record is saved with the rest.</summary>
     <Fact>
-    Public Sub CreateCompanyAndGroupSaveNothingOnUnknownField()
+    Public Sub CreateCompanyAndGroupSkipAnUnknownField()
         Using TheHost As New Host()
             Dim Data As New ActivityPrint.ACTCompany() With {.Name = "Acme"}
             Data.Fields.Add("Nickname")
@@ -101,12 +102,12 @@ Public Class RecordTests
             Dim GroupData As New ActivityPrint.ACTGroup() With {.Name = "Key Accounts"}
             GroupData.Fields.Add("Nickname")
             GroupData.Values.Add("Key")
-            Host.Dismissed(Sub()
-                               Assert.ThrowsAny(Of Exception)(Function() ActivityPrint.ACTCreateCompany(Data))
-                               Assert.ThrowsAny(Of Exception)(Function() ActivityPrint.ACTCreateGroup(GroupData))
-                           End Sub)
-            Assert.Empty(TheHost.Framework.Store.RecordsOf("Company"))
-            Assert.Empty(TheHost.Framework.Store.RecordsOf("Group"))
+            Assert.Empty(Host.Dismissed(Sub()
+                                            Assert.Equal("Acme", ActivityPrint.ACTCreateCompany(Data).Name)
+                                            Assert.Equal("Key Accounts", ActivityPrint.ACTCreateGroup(GroupData).Name)
+                                        End Sub))
+            Assert.Single(TheHost.Framework.Store.RecordsOf("Company"))
+            Assert.Single(TheHost.Framework.Store.RecordsOf("Group"))
         End Using
     End Sub
 
