@@ -131,7 +131,6 @@ Partial Public Module ACTFMFunctions
                     If IntValue Is DBNull.Value Then IntValue = Nothing
                 Catch ex As Exception
                     SQLConn.Dispose()
-                    IntValue = Nothing
                     ' A failed query is an error (the handler below returns Nothing), not a blank field.
                     Throw
                 End Try
