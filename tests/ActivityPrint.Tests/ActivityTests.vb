@@ -5,7 +5,7 @@ Imports Act.Framework.Contacts
 Imports Act.Framework.Groups
 Imports Xunit
 
-''' <summary>Job 9: schedule an activity.</summary>
+''' <summary>Schedule an activity.</summary>
 Public Class ActivityTests
     Private Shared ReadOnly Start As New Date(2024, 5, 6, 14, 0, 0)
 

@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports Xunit
 Imports ActivityPrint.ACT_Application
 
-''' <summary>Jobs 27-29: what ACT! shows, a control in ACT!'s window, which window is open.</summary>
+''' <summary>What ACT! shows, a control in ACT!'s window, which window is open.</summary>
 Public Class ApplicationTests
 
     ''' <summary>A contact list view with selected contacts, as ACT!'s contact list is.</summary>
@@ -58,7 +58,7 @@ Public Class ApplicationTests
     End Function
 
     <Fact>
-    Public Sub Job27_CurrentViewsKindRecordsAndSelection()
+    Public Sub CurrentViewsKindRecordsAndSelection()
         Using TheHost As New Host()
             Dim Ann = ActivityPrint.ACTCreateContact(New ActivityPrint.ACTContact() With {.FullName = "Ann Lee"})
             Dim Bob = ActivityPrint.ACTCreateContact(New ActivityPrint.ACTContact() With {.FullName = "Bob Stone"})
@@ -123,7 +123,7 @@ Public Class ApplicationTests
     End Sub
 
     <Fact>
-    Public Sub Job28_FindsControlsOfACTsWindowByNameAndType()
+    Public Sub FindsControlsOfACTsWindowByNameAndType()
         Using TheHost As New Host()
             AddControls(TheHost.Window)
             Dim ViewHost = TheHost.Window.Controls("ViewHost")
@@ -169,7 +169,7 @@ Public Class ApplicationTests
     End Sub
 
     <Fact>
-    Public Sub Job29_WatcherRaisesEachNewActiveWindowUntilStopped()
+    Public Sub WatcherRaisesEachNewActiveWindowUntilStopped()
         Using TheHost As New Host()
             ' Under Xvfb no window manager makes a form active, so the watcher reads ACT!'s active MDI child.
             TheHost.Window.IsMdiContainer = True

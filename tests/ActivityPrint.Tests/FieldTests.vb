@@ -2,7 +2,7 @@ Imports Act.Framework.Database
 Imports Act.Framework.MutableEntities
 Imports Xunit
 
-''' <summary>Jobs 17-21: read and write a field of a record, straight from the database, field metadata, add a phone field.</summary>
+''' <summary>Read and write a field of a record, straight from the database, field metadata, add a phone field.</summary>
 Public Class FieldTests
     ''' <summary>The stored value of a record's field, read through the framework's own descriptor.</summary>
     Private Shared Function Stored(ByVal Record As MutableEntity, ByVal Field As String) As Object
@@ -206,7 +206,7 @@ Public Class FieldTests
         End Using
     End Sub
 
-    ''' <summary>GDate's only job path, SetData "Create Date", needs the SQL connection first, so GDate is called itself,
+    ''' <summary>GDate's only public path, SetData "Create Date", needs the SQL connection first, so GDate is called itself,
     ''' on a machine west of UTC: a calendar date stays that day; Unix seconds and milliseconds and the ISO "Z" form are UTC.</summary>
     <Fact>
     Public Sub GDateReadsItsDateFormats()

@@ -5,7 +5,7 @@ Imports Act.Framework.Groups
 Imports Act.Framework.Histories
 Imports Xunit
 
-''' <summary>Jobs 7 and 8: record a history; attach a file as a history.</summary>
+''' <summary>Record a history; attach a file as a history.</summary>
 Public Class HistoryTests
     Private Shared ReadOnly Start As New Date(2024, 3, 4, 9, 30, 0)
 

@@ -2,7 +2,7 @@ Imports System.IO
 Imports Act.Framework.PickLists
 Imports Xunit
 
-''' <summary>Jobs 22, 23, 24 and 26: a table from a record list, picklist items, user permissions, clean text.</summary>
+''' <summary>A table from a record list, picklist items, user permissions, clean text.</summary>
 Public Class LibraryTests
     <Fact>
     Public Sub ACTGetDataTableFromListGivesARowPerRecordAndAColumnPerField()
@@ -22,7 +22,7 @@ Public Class LibraryTests
         End Using
     End Sub
 
-    ''' <summary>The encryption helpers, which no job calls yet: text and files read back what was written.</summary>
+    ''' <summary>The encryption helpers, which no public function calls yet: text and files read back what was written.</summary>
     <Fact>
     Public Sub EncryptedTextAndFilesReadBack()
         Dim Plain = "Ann Lee, 555-0101"

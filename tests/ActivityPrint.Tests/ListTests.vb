@@ -7,7 +7,7 @@ Imports Act.Framework.Lookups
 Imports Act.Framework.Opportunities
 Imports Xunit
 
-''' <summary>Jobs 15, 16 and 25: activities and histories in a time span, record manager and sort helpers.</summary>
+''' <summary>Activities and histories in a time span, record manager and sort helpers.</summary>
 Public Class ListTests
     Private Shared Sub Schedule(ByVal Fw As Act.Framework.ActFramework, ByVal Regarding As String, ByVal Start As Date, ByVal [End] As Date, Optional ByVal Type As String = "Meeting", Optional ByVal Timeless As Boolean = False)
         Dim T = Fw.Activities.CreateActivity(Fw.Activities.GetActivityType(Type), Start, [End], Fw.CurrentUser.ID)

@@ -1,7 +1,7 @@
 Imports Act.Framework.Lookups
 Imports Xunit
 
-''' <summary>Jobs 11, 12 and 13: find contacts, companies and groups.</summary>
+''' <summary>Find contacts, companies and groups.</summary>
 Public Class LookupTests
     Private Const AndOp = LogicalOperator.And, OrOp = LogicalOperator.Or, EndOp = LogicalOperator.None
 

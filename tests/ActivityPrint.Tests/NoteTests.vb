@@ -3,7 +3,7 @@ Imports Act.Framework.Contacts
 Imports Act.Framework.Notes
 Imports Xunit
 
-''' <summary>Job 6: create a note.</summary>
+''' <summary>Create a note.</summary>
 Public Class NoteTests
     Private Shared ReadOnly NoteDate As Date = #3/1/2020 10:30:00 AM#
 

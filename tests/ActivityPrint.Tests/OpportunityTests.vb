@@ -3,7 +3,7 @@ Imports Act.Framework.Lookups
 Imports Act.Framework.Opportunities
 Imports Xunit
 
-''' <summary>Jobs 10 and 14: create an opportunity, find opportunities.</summary>
+''' <summary>Create an opportunity, find opportunities.</summary>
 Public Class OpportunityTests
     ''' <summary>The named form with the usual defaults; Process/Stage/Status/Manager/User1/Name vary.</summary>
     Private Shared Function Create(ByVal Name As String, Optional ByVal Status As String = "Open", Optional ByVal Process As String = "Standard Sales", Optional ByVal Stage As String = "Qualified", Optional ByVal Manager As String = "chris", Optional ByVal User1 As String = "") As Opportunity

@@ -3,7 +3,7 @@ Imports Act.Framework.Contacts
 Imports Act.Framework.MutableEntities
 Imports Xunit
 
-''' <summary>Jobs 2 to 5: create a contact, a company and a group, link a contact to a company, merge incoming data.</summary>
+''' <summary>Create a contact, a company and a group, link a contact to a company, merge incoming data.</summary>
 Public Class RecordTests
     Private Shared ReadOnly Edited As Date = #2/1/2020#
 

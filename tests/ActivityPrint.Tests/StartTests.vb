@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>Job 1: ACT! loads the plug-in.</summary>
+''' <summary>ACT! loads the plug-in.</summary>
 Public Class StartTests
     <Fact>
     Public Sub OnLoadHandsTheHostsFrameworkAndWindowToTheLibrary()
