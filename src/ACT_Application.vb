@@ -151,12 +151,12 @@ errHandler:
     ''' </summary>
     Private Function strrev(ByVal Input As String) As String
         Dim intLoop As Integer
-        Dim TempString As String
-        TempString = ""
+        Dim ReversedString As String
+        ReversedString = ""
         For intLoop = 0 To Input.Length - 1
-            TempString = TempString & Mid(Input, Input.Length - intLoop, 1)
+            ReversedString = ReversedString & Mid(Input, Input.Length - intLoop, 1)
         Next intLoop
-        strrev = TempString
+        strrev = ReversedString
     End Function
 
     ''' <summary>
@@ -165,40 +165,40 @@ errHandler:
     ''' </summary>
     Private Function GetObjectAsArray(ByVal Something As Object) As Object()
         Dim intLoop As Integer
-        Dim TempArray As Object()
+        Dim ResultArray As Object()
         ' Nothing is not an array, so it comes back as a one-element array holding Nothing.
         If TypeOf Something Is System.Array Then
             'return the array
-            ReDim TempArray(Something.Length - 1)
+            ReDim ResultArray(Something.Length - 1)
             For intLoop = 0 To Something.length - 1
-                TempArray(intLoop) = Something(intLoop)
+                ResultArray(intLoop) = Something(intLoop)
             Next intLoop
-            GetObjectAsArray = TempArray
+            GetObjectAsArray = ResultArray
         Else
             'return it in another array
-            ReDim TempArray(0)
-            TempArray(0) = Something
-            GetObjectAsArray = TempArray
+            ReDim ResultArray(0)
+            ResultArray(0) = Something
+            GetObjectAsArray = ResultArray
         End If
     End Function
 
     Public Function ACTGetCurrentlyDisplayed() As String
-        Dim tempstr As String
+        Dim ViewDisplayName As String
         ' The first test that passes decides, so a display name holding both "Contact" and
         ' "Company" gives "Contact". "Task" maps to "Activity". With no match the result is
         ' Nothing.
-        tempstr = ACTAPP.CurrentView.InterfaceDisplayName()
+        ViewDisplayName = ACTAPP.CurrentView.InterfaceDisplayName()
 
         ':try contact
-        If IsInStr(tempstr, "Contact") Then
+        If IsInStr(ViewDisplayName, "Contact") Then
             ACTGetCurrentlyDisplayed = "Contact"
-        ElseIf IsInStr(tempstr, "Company") Then
+        ElseIf IsInStr(ViewDisplayName, "Company") Then
             ACTGetCurrentlyDisplayed = "Company"
-        ElseIf IsInStr(tempstr, "Group") Then
+        ElseIf IsInStr(ViewDisplayName, "Group") Then
             ACTGetCurrentlyDisplayed = "Group"
-        ElseIf IsInStr(tempstr, "Task") Then
+        ElseIf IsInStr(ViewDisplayName, "Task") Then
             ACTGetCurrentlyDisplayed = "Activity"
-        ElseIf IsInStr(tempstr, "Opportunity") Then
+        ElseIf IsInStr(ViewDisplayName, "Opportunity") Then
             ACTGetCurrentlyDisplayed = "Opportunity"
         End If
     End Function
@@ -261,15 +261,15 @@ errHandler:
         Dim ThisControl As Control
 
         StillToDo = "for each control"
-        For ix = 0 To CType(ACTAPP, Control).Controls.Count - 1
+        For ix = 0 To ACTAPP.Controls.Count - 1
             StillToDo = "check its type and whether it has any sub controls"
             ' A type match makes the first test False, so the ElseIf returns it whether or not
             ' it has children. Matching is a case-insensitive substring test.
-            If (Not (InStr(CType(ACTAPP, Control).Controls(ix).GetType.ToString(), ControlName, CompareMethod.Text) <> 0)) _
-                 And (CType(ACTAPP, Control).Controls(ix).Controls.Count > 0) Then
+            If (Not (InStr(ACTAPP.Controls(ix).GetType.ToString(), ControlName, CompareMethod.Text) <> 0)) _
+                 And (ACTAPP.Controls(ix).Controls.Count > 0) Then
                 ':no we must search within its children
                 StillToDo = "search its subcontrols"
-                ThisControl = FindControlName(CType(ACTAPP, Control).Controls(ix), ControlName)
+                ThisControl = FindControlName(ACTAPP.Controls(ix), ControlName)
 
                 StillToDo = "if we found something, return it"
                 If ThisControl Is Nothing = False Then
@@ -278,9 +278,9 @@ errHandler:
                 End If
 
 
-            ElseIf InStr(CType(ACTAPP, Control).Controls(ix).GetType.ToString(), ControlName, CompareMethod.Text) Then
+            ElseIf InStr(ACTAPP.Controls(ix).GetType.ToString(), ControlName, CompareMethod.Text) Then
                 ':if its a match for the type and it has no subcontrols, then just return it
-                FindACTAPPControlName = CType(ACTAPP, Control).Controls(ix)
+                FindACTAPPControlName = ACTAPP.Controls(ix)
                 Exit Function
             End If
 
@@ -396,15 +396,15 @@ ErrHandler:
         Dim ThisControl As Control
 
         StillToDo = "for each control"
-        For ix = 0 To CType(ACTAPP, Control).Controls.Count - 1
+        For ix = 0 To ACTAPP.Controls.Count - 1
             StillToDo = "check its type and whether it has any sub controls"
             ' A type match makes this False, so the ElseIf returns it even when it has
             ' children.
-            If (Not (InStr(CType(ACTAPP, Control).Controls(ix).GetType.ToString(), ControlType, CompareMethod.Text) <> 0)) _
-                 And (CType(ACTAPP, Control).Controls(ix).Controls.Count > 0) Then
+            If (Not (InStr(ACTAPP.Controls(ix).GetType.ToString(), ControlType, CompareMethod.Text) <> 0)) _
+                 And (ACTAPP.Controls(ix).Controls.Count > 0) Then
                 ':no we must search within its children
                 StillToDo = "search its subcontrols"
-                ThisControl = FindControlType(CType(ACTAPP, Control).Controls(ix), ControlType)
+                ThisControl = FindControlType(ACTAPP.Controls(ix), ControlType)
 
                 StillToDo = "if we found something, return it"
                 If ThisControl Is Nothing = False Then
@@ -413,9 +413,9 @@ ErrHandler:
                 End If
 
 
-            ElseIf InStr(CType(ACTAPP, Control).Controls(ix).GetType.ToString(), ControlType, CompareMethod.Text) Then
+            ElseIf InStr(ACTAPP.Controls(ix).GetType.ToString(), ControlType, CompareMethod.Text) Then
                 ':if its a match for the type and it has no subcontrols, then just return it
-                FindACTAPPControlType = CType(ACTAPP, Control).Controls(ix)
+                FindACTAPPControlType = ACTAPP.Controls(ix)
                 Exit Function
             End If
 
@@ -676,7 +676,7 @@ errHandler:
             ' ActiveForm is Nothing when the application is not in the foreground, so the
             ' active MDI child is tried next.
             If Frm Is Nothing Then
-                Frm = CType(ACTAPP, Form).ActiveMdiChild
+                Frm = ACTAPP.ActiveMdiChild
             End If
             ' With no form found, the previous values stay, so no change is reported for that
             ' pass.
