@@ -56,8 +56,7 @@ Module Encryption
             Dim DecryptorTransform As ICryptoTransform = RManaged.CreateDecryptor
             Dim ByteReturn() As Byte
             ByteReturn = DecryptorTransform.TransformFinalBlock(ByteContents, 0, ByteContents.Length)
-            Dim ReturnVal As String = ByteArrayToString(ByteReturn)
-            Return ReturnVal
+            Return ByteArrayToString(ByteReturn)
         Catch ex As Exception
             Return ""
         End Try
@@ -71,12 +70,10 @@ Module Encryption
         Return ReturnVal
     End Function
     Private Function ByteArrayToString(ByVal arrInput() As Byte) As String
-        Dim s As String = System.Text.Encoding.Default.GetString(arrInput)
-        Return s
+        Return System.Text.Encoding.Default.GetString(arrInput)
     End Function
     Private Function StringToByteArray(ByVal Input As String) As Byte()
-        Dim arrBytes() As Byte = System.Text.Encoding.Default.GetBytes(Input)
-        Return arrBytes
+        Return System.Text.Encoding.Default.GetBytes(Input)
     End Function
     Friend Function ReadEncryptedFile(ByVal Path As String) As Byte()
         Dim arrBytes As Byte() = File.ReadAllBytes(Path)
@@ -107,12 +104,11 @@ Module Encryption
     End Function
 
     Friend Function WriteEncryptedFile(ByVal Path As String, ByVal Contents As Byte(), ByVal ASCIISafe As Boolean) As Boolean
-        Dim ByteContents As Byte() = Contents
         RManaged.IV = IV
         RManaged.Key = Key
         Dim EncryptorTransform As ICryptoTransform = RManaged.CreateEncryptor
         Dim ByteReturn() As Byte
-        ByteReturn = EncryptorTransform.TransformFinalBlock(ByteContents, 0, ByteContents.Length)
+        ByteReturn = EncryptorTransform.TransformFinalBlock(Contents, 0, Contents.Length)
         If ASCIISafe Then
             ByteReturn = StringToByteArray(General.ByteArrayToHexString(ByteReturn))
         End If

@@ -47,13 +47,13 @@ Partial Public Module General
                             ' The epoch has no Kind, so ToLocalTime treats it as UTC. For example,
                             ' 1000000000 seconds gives 2001-09-09 01:46:40 UTC, shifted to local
                             ' time.
-                            Dim Value1 As Date = CType("1970-01-01 00:00:00", Date)
-                            Dim Value2 As Date = Value1.AddSeconds(CDbl(InputValue))
-                            Return Value2.ToLocalTime
+                            Dim Epoch As Date = CType("1970-01-01 00:00:00", Date)
+                            Dim UtcTime As Date = Epoch.AddSeconds(CDbl(InputValue))
+                            Return UtcTime.ToLocalTime
                         ElseIf Len(InputString) > 12 And Len(InputString) < 18 And Not IsInStr(InputString, "-") And Not IsInStr(InputString, ":") Then
-                            Dim Value2 As Date = CType("1970-01-01 00:00:00", Date)
-                            Dim Value1 As Date = Value2.AddMilliseconds(CDbl(InputValue))
-                            Return Value1.ToLocalTime
+                            Dim Epoch As Date = CType("1970-01-01 00:00:00", Date)
+                            Dim UtcTime As Date = Epoch.AddMilliseconds(CDbl(InputValue))
+                            Return UtcTime.ToLocalTime
                         ElseIf Len(InputString) = 8 Then
                             Dim nYear As Integer = CInt(Mid(InputString, 1, 4))
                             Dim nMonth As Integer = CInt(Mid(InputString, 5, 2))

@@ -98,9 +98,9 @@ Partial Public Module General
         ElseIf Type.Name = "Single" Or Type.Name = "Double" Or Type.Name = "Decimal" Then
             Return GVal(Input)
         ElseIf Type.Name = "Date" Or Type.Name = "DateTime" Then
-            Dim Output As String = GStr(Input)
+            Dim InputText As String = GStr(Input)
             ' Empty text or a bare midnight time counts as no date and returns Nothing.
-            If Output = "" Or Output = "12:00:00 AM" Then
+            If InputText = "" Or InputText = "12:00:00 AM" Then
                 Return Nothing
             Else
                 Return GDate(Input)

@@ -335,10 +335,10 @@ Partial Public Module General
         Return RetVal
     End Function
     Friend Function EnumOutput(ByVal hwnd As Int32, ByVal lParam As Int32) As Boolean
-        Dim mystr As String
-        mystr = Space(GetWindowTextLength(hwnd) + 1)
-        GetWindowText(hwnd, mystr, GetWindowTextLength(hwnd) + 1)
-        WindowNames.Add(New ActivityPrint.General.Window(hwnd, Trim(mystr)))
+        Dim WindowTitle As String
+        WindowTitle = Space(GetWindowTextLength(hwnd) + 1)
+        GetWindowText(hwnd, WindowTitle, GetWindowTextLength(hwnd) + 1)
+        WindowNames.Add(New ActivityPrint.General.Window(hwnd, Trim(WindowTitle)))
         Return True
     End Function
 
@@ -352,7 +352,7 @@ Partial Public Module General
         Return 1
     End Function
 
-    Private Function TrustAllCertificateCallback(ByVal sender As Object, ByVal cert As System.Security.Cryptography.X509Certificates.X509Certificate, _
+    Private Function ValidCertificateCallback(ByVal sender As Object, ByVal cert As System.Security.Cryptography.X509Certificates.X509Certificate, _
      ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, _
      ByVal errors As System.Net.Security.SslPolicyErrors) As Boolean
         Return errors = System.Net.Security.SslPolicyErrors.None
