@@ -145,11 +145,8 @@ eh:
     Dim cLookup As CompanyLookup = ACTFM.Lookups.LookupCompaniesReplace(cCriteria)
     Dim cList As CompanyList = cLookup.GetCompanies(Nothing)
 
-    Dim cCompany As Company
-
     If Not cList Is Nothing AndAlso cList.Count > 0 Then
-      cCompany = DirectCast(cList(0), Company)
-      ACTGetCompany = cCompany
+      ACTGetCompany = cList(0)
     Else
       ACTGetCompany = Nothing
     End If
@@ -169,7 +166,7 @@ eh:
     Dim cList As CompanyList
     Dim cLookup As CompanyLookup
 
-    Dim ERR_MSG As String
+    Dim FIELD_MSG As String
     Dim COLUMN_MSG As String
     Dim MyFieldName As String
     Dim MyTableName As String
@@ -215,12 +212,12 @@ eh:
     Exit Function
 eh:
     If Not cField Is Nothing Then
-      ERR_MSG = vbCrLf & "cField.DisplayName:  " & cField.DisplayName
+      FIELD_MSG = vbCrLf & "cField.DisplayName:  " & cField.DisplayName
     End If
     If Not cColumn Is Nothing Then
       COLUMN_MSG = vbCrLf & "cColumn.DisplayName:  " & cColumn.DisplayName
     End If
-    MsgBox("ACTGetCompanies:  " & Err.Description & vbCrLf & vbCrLf & "FieldName:  " & FieldName & vbCrLf & "FieldValue:  " & FieldValue & vbCrLf & "cField Is Nothing:  " & (cField Is Nothing) & ERR_MSG & vbCrLf & "cColumn Is Nothing:  " & (cColumn Is Nothing) & COLUMN_MSG & vbCrLf & _
+    MsgBox("ACTGetCompanies:  " & Err.Description & vbCrLf & vbCrLf & "FieldName:  " & FieldName & vbCrLf & "FieldValue:  " & FieldValue & vbCrLf & "cField Is Nothing:  " & (cField Is Nothing) & FIELD_MSG & vbCrLf & "cColumn Is Nothing:  " & (cColumn Is Nothing) & COLUMN_MSG & vbCrLf & _
     "Error at " & WhatInfo)
   End Function
 
@@ -307,7 +304,7 @@ eh:
                     MyFieldValue = FieldValue(i2)
                 End If
 
-                ERR_MSG = ERR_MSG & "Criteria(" & i2 & ") = New Criteria(" & CType(JoiningOperator(i2), System.Enum).ToString & ", (" & LeftParens(i2) & "), (" & RightParens(i2) & "), " & FieldName(i2) & ", " & CType(SearchType(i2), System.Enum).ToString & ", " & MyFieldValue & ")" & vbCrLf
+                ERR_MSG = ERR_MSG & "Criteria(" & i2 & ") = New Criteria(" & JoiningOperator(i2).ToString & ", (" & LeftParens(i2) & "), (" & RightParens(i2) & "), " & FieldName(i2) & ", " & SearchType(i2).ToString & ", " & MyFieldValue & ")" & vbCrLf
             Next
             MsgBox("ACTGetCompanies:  " & Err.Description & vbCrLf & "Error occurred while " & WhatInfo & vbCrLf & ERR_MSG & vbCrLf & "There are " & lCriteria.Length & " criteria total.")
         End Try
@@ -349,60 +346,60 @@ eh:
             FieldName(i) = dr(2)
             FieldValue(i) = dr(4)
 
-            Dim LO As String = General.GStr(dr(6))
+            Dim JoiningWord As String = General.GStr(dr(6))
             ' Any word other than And, Or or End leaves the operator at its default value.
-            If LO = "And" Then
+            If JoiningWord = "And" Then
                 JoiningOp(i) = LogicalOperator.AndOp
-            ElseIf LO = "Or" Then
+            ElseIf JoiningWord = "Or" Then
                 JoiningOp(i) = LogicalOperator.OrOp
-            ElseIf LO = "End" Then
+            ElseIf JoiningWord = "End" Then
                 JoiningOp(i) = LogicalOperator.Nothing
             End If
 
             ' Several operators accept both capitalisations or a "[days]" suffix. Unrecognised
             ' text leaves the operator at its default value.
-            Dim ST As String = General.GStr(dr(3))
-            If ST = "Between" Then
+            Dim OperatorText As String = General.GStr(dr(3))
+            If OperatorText = "Between" Then
                 SearchType(i) = OperatorEnum.Between
-            ElseIf ST = "Contains" Then
+            ElseIf OperatorText = "Contains" Then
                 SearchType(i) = OperatorEnum.Contains
-            ElseIf ST = "Contains Data" Then
+            ElseIf OperatorText = "Contains Data" Then
                 SearchType(i) = OperatorEnum.ContainsData
-            ElseIf ST = "Does Not Contain Data" Then
+            ElseIf OperatorText = "Does Not Contain Data" Then
                 SearchType(i) = OperatorEnum.DoesNotContainData
-            ElseIf ST = "Ends With" Then
+            ElseIf OperatorText = "Ends With" Then
                 SearchType(i) = OperatorEnum.EndsWith
-            ElseIf ST = "Equal To" Then
+            ElseIf OperatorText = "Equal To" Then
                 SearchType(i) = OperatorEnum.Equal
-            ElseIf ST = "Greater Than" Then
+            ElseIf OperatorText = "Greater Than" Then
                 SearchType(i) = OperatorEnum.Greater
-            ElseIf ST = "Greater Than Or Equal To" OrElse ST = "Greater Than or Equal To" Then
+            ElseIf OperatorText = "Greater Than Or Equal To" OrElse OperatorText = "Greater Than or Equal To" Then
                 SearchType(i) = OperatorEnum.GreaterOrEqual
-            ElseIf ST = "Less Than" Then
+            ElseIf OperatorText = "Less Than" Then
                 SearchType(i) = OperatorEnum.Less
-            ElseIf ST = "Less Than Or Equal To" OrElse ST = "Less Than or Equal To" Then
+            ElseIf OperatorText = "Less Than Or Equal To" OrElse OperatorText = "Less Than or Equal To" Then
                 SearchType(i) = OperatorEnum.LessOrEqual
-            ElseIf ST = "Not Equal To" Then
+            ElseIf OperatorText = "Not Equal To" Then
                 SearchType(i) = OperatorEnum.NotEqual
-            ElseIf ST = "On Or After" OrElse ST = "On or After" Then
+            ElseIf OperatorText = "On Or After" OrElse OperatorText = "On or After" Then
                 SearchType(i) = OperatorEnum.OnOrAfter
-            ElseIf ST = "On Or Before" OrElse ST = "On or Before" Then
+            ElseIf OperatorText = "On Or Before" OrElse OperatorText = "On or Before" Then
                 SearchType(i) = OperatorEnum.OnOrBefore
-            ElseIf ST = "Starts With" Then
+            ElseIf OperatorText = "Starts With" Then
                 SearchType(i) = OperatorEnum.StartsWith
-            ElseIf ST = "Within Last" OrElse ST = "Within Last [days]" Then
+            ElseIf OperatorText = "Within Last" OrElse OperatorText = "Within Last [days]" Then
                 SearchType(i) = OperatorEnum.WithinLast
-            ElseIf ST = "Within Next" OrElse ST = "Within Next [days]" Then
+            ElseIf OperatorText = "Within Next" OrElse OperatorText = "Within Next [days]" Then
                 SearchType(i) = OperatorEnum.WithinNext
-            ElseIf ST = "Older Than" OrElse ST = "Older Than [days]" Then
+            ElseIf OperatorText = "Older Than" OrElse OperatorText = "Older Than [days]" Then
                 SearchType(i) = OperatorEnum.OlderThan
-            ElseIf ST = "After Next" OrElse ST = "After Next [days]" Then
+            ElseIf OperatorText = "After Next" OrElse OperatorText = "After Next [days]" Then
                 SearchType(i) = OperatorEnum.AfterNext
-            ElseIf ST = "Month Equals" Then
+            ElseIf OperatorText = "Month Equals" Then
                 SearchType(i) = OperatorEnum.MonthEquals
-            ElseIf ST = "Day Equals" Then
+            ElseIf OperatorText = "Day Equals" Then
                 SearchType(i) = OperatorEnum.DayEquals
-            ElseIf ST = "Year Equals" Then
+            ElseIf OperatorText = "Year Equals" Then
                 SearchType(i) = OperatorEnum.YearEquals
             End If
 
@@ -412,8 +409,7 @@ eh:
             RightP(i) = CStr(dr(5)).Length
         Next
 
-        Dim clist As CompanyList = ACTGetCompanies(FieldName, FieldValue, JoiningOp, SearchType, LeftP, RightP)
-        Return clist
+        Return ACTGetCompanies(FieldName, FieldValue, JoiningOp, SearchType, LeftP, RightP)
     End Function
 
 End Module

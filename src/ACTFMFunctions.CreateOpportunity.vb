@@ -31,9 +31,8 @@ Partial Public Module ACTFMFunctions
             CurrentStep = "Dimming stuff"
             Dim Opp As Opportunity = Nothing
             Dim AllProcesses() As Act.Framework.Opportunities.Process = ACTFM.StageManager.ActiveProcesses
-            Dim SA As Act.Framework.Opportunities.Stage = Nothing
+            Dim OppStage As Act.Framework.Opportunities.Stage = Nothing
             Dim pi As Integer, si As Integer, ci As Integer
-            Dim tempOPI() As OpportunityProductInfo
             Dim tempNote As Note
 
             '---------Determine the Stage---------
@@ -48,7 +47,7 @@ Partial Public Module ACTFMFunctions
                             For si = 0 To AllProcesses(pi).Stages.Length - 1
                                 ' There is no Exit here, so if the process has two stages with the
                                 ' same name, the last one wins.
-                                If AllProcesses(pi).Stages(si).Name.ToUpper = Stage.ToUpper Then SA = AllProcesses(pi).Stages(si)
+                                If AllProcesses(pi).Stages(si).Name.ToUpper = Stage.ToUpper Then OppStage = AllProcesses(pi).Stages(si)
                             Next
                         End If
                     Next
@@ -57,13 +56,12 @@ Partial Public Module ACTFMFunctions
                     ' process that has it is used.
                     For pi = 0 To AllProcesses.Length - 1
                         For si = 0 To AllProcesses(pi).Stages.Length - 1
-                            Dim temp As String = AllProcesses(pi).Stages(si).Name.ToUpper
-                            If temp = Stage.ToUpper Then
-                                SA = AllProcesses(pi).Stages(si)
+                            If AllProcesses(pi).Stages(si).Name.ToUpper = Stage.ToUpper Then
+                                OppStage = AllProcesses(pi).Stages(si)
                                 Exit For
                             End If
                         Next
-                        If Not SA Is Nothing Then
+                        If Not OppStage Is Nothing Then
                             Exit For
                         End If
                     Next
@@ -73,7 +71,7 @@ Partial Public Module ACTFMFunctions
                 ' stage found wins.
                 For pi = 0 To AllProcesses.Length - 1
                     For si = 0 To AllProcesses(pi).Stages.Length - 1
-                        If AllProcesses(pi).Stages(si).Name.ToUpper = Stage.ToUpper Then SA = AllProcesses(pi).Stages(si)
+                        If AllProcesses(pi).Stages(si).Name.ToUpper = Stage.ToUpper Then OppStage = AllProcesses(pi).Stages(si)
                     Next
                 Next
             End If
@@ -159,7 +157,7 @@ Partial Public Module ACTFMFunctions
             ' A stage is required for creation, so an unknown or missing stage falls back to the
             ' first stage of the first active process. If there are no active processes this
             ' throws, and the function returns Nothing.
-            If SA Is Nothing Then SA = AllProcesses(0).Stages(0)
+            If OppStage Is Nothing Then OppStage = AllProcesses(0).Stages(0)
             '---------Validate the stage---------
 
             '---------Validate fields---------
@@ -196,7 +194,7 @@ Partial Public Module ACTFMFunctions
             ' is put in front of Details. For example, "Big order - three phases ..." gives the
             ' name "Big order " and a NameTail of " three phases ...".
             If Name.Length > 65 Then
-                Dim rName As String
+                Dim ReversedName As String
                 Try
                     If IsInStr(Name, "-") Then
                         NameTail = Mid(Name, InStr(Name, "-") + 1, Len(Name)) & vbCrLf
@@ -215,8 +213,8 @@ Partial Public Module ACTFMFunctions
                     ' characters. For example, a space at position 60 is position 6 in the
                     ' reversed text, so the name keeps characters 1 to 59. With no space at all,
                     ' InStr gives 0 and all 65 characters are kept.
-                    rName = strrev(Mid(Name, 1, 65))
-                    Name = Mid(Name, 1, 65 - InStr(rName, " "))
+                    ReversedName = strrev(Mid(Name, 1, 65))
+                    Name = Mid(Name, 1, 65 - InStr(ReversedName, " "))
                 End Try
             End If
             Try
@@ -228,70 +226,70 @@ Partial Public Module ACTFMFunctions
             '---------Split the name---------
 
             '---------Make sure the extra fields aren't too long---------
-            Dim ContactLength As Integer
+            Dim FieldLength As Integer
             CurrentStep = "Opp Field 1"
             If User1 Is Nothing = False Then
                 Try
                     ' Text is only cut when the field reports a positive length. If the lookup
                     ' throws, the value is left as it is.
-                    ContactLength = ACTGetFieldLength("OPPORTUNITY FIELD 1", EntityType.Opportunity)
-                    If User1.Length > ContactLength And ContactLength > 0 Then User1 = Mid(User1, 1, ContactLength)
+                    FieldLength = ACTGetFieldLength("OPPORTUNITY FIELD 1", EntityType.Opportunity)
+                    If User1.Length > FieldLength And FieldLength > 0 Then User1 = Mid(User1, 1, FieldLength)
                 Catch ex As Exception
                 End Try
             End If
             CurrentStep = "Opp Field 2"
             If User2 Is Nothing = False Then
                 Try
-                    ContactLength = ACTGetFieldLength("OPPORTUNITY FIELD 2", EntityType.Opportunity)
-                    If User2.Length > ContactLength And ContactLength > 0 Then User2 = Mid(User2, 1, ContactLength)
+                    FieldLength = ACTGetFieldLength("OPPORTUNITY FIELD 2", EntityType.Opportunity)
+                    If User2.Length > FieldLength And FieldLength > 0 Then User2 = Mid(User2, 1, FieldLength)
                 Catch ex As Exception
                 End Try
             End If
             CurrentStep = "Opp Field 3"
             If User3 Is Nothing = False Then
                 Try
-                    ContactLength = ACTGetFieldLength("OPPORTUNITY FIELD 3", EntityType.Opportunity)
-                    If User3.Length > ContactLength And ContactLength > 0 Then User3 = Mid(User3, 1, ContactLength)
+                    FieldLength = ACTGetFieldLength("OPPORTUNITY FIELD 3", EntityType.Opportunity)
+                    If User3.Length > FieldLength And FieldLength > 0 Then User3 = Mid(User3, 1, FieldLength)
                 Catch ex As Exception
                 End Try
             End If
             CurrentStep = "Opp Field 4"
             If User4 Is Nothing = False Then
                 Try
-                    ContactLength = ACTGetFieldLength("OPPORTUNITY FIELD 4", EntityType.Opportunity)
-                    If User4.Length > ContactLength And ContactLength > 0 Then User4 = Mid(User4, 1, ContactLength)
+                    FieldLength = ACTGetFieldLength("OPPORTUNITY FIELD 4", EntityType.Opportunity)
+                    If User4.Length > FieldLength And FieldLength > 0 Then User4 = Mid(User4, 1, FieldLength)
                 Catch ex As Exception
                 End Try
             End If
             CurrentStep = "Opp Field 5"
             If User5 Is Nothing = False Then
                 Try
-                    ContactLength = ACTGetFieldLength("OPPORTUNITY FIELD 5", EntityType.Opportunity)
-                    If User5.Length > ContactLength And ContactLength > 0 Then User5 = Mid(User5, 1, ContactLength)
+                    FieldLength = ACTGetFieldLength("OPPORTUNITY FIELD 5", EntityType.Opportunity)
+                    If User5.Length > FieldLength And FieldLength > 0 Then User5 = Mid(User5, 1, FieldLength)
                 Catch ex As Exception
                 End Try
             End If
             CurrentStep = "Opp Field 6"
             If User6 Is Nothing = False Then
                 Try
-                    ContactLength = ACTGetFieldLength("OPPORTUNITY FIELD 6", EntityType.Opportunity)
-                    If User6.Length > ContactLength And ContactLength > 0 Then User6 = Mid(User6, 1, ContactLength)
+                    FieldLength = ACTGetFieldLength("OPPORTUNITY FIELD 6", EntityType.Opportunity)
+                    If User6.Length > FieldLength And FieldLength > 0 Then User6 = Mid(User6, 1, FieldLength)
                 Catch ex As Exception
                 End Try
             End If
             CurrentStep = "Opp Field 7"
             If User7 Is Nothing = False Then
                 Try
-                    ContactLength = ACTGetFieldLength("OPPORTUNITY FIELD 7", EntityType.Opportunity)
-                    If User7.Length > ContactLength And ContactLength > 0 Then User7 = Mid(User7, 1, ContactLength)
+                    FieldLength = ACTGetFieldLength("OPPORTUNITY FIELD 7", EntityType.Opportunity)
+                    If User7.Length > FieldLength And FieldLength > 0 Then User7 = Mid(User7, 1, FieldLength)
                 Catch ex As Exception
                 End Try
             End If
             CurrentStep = "Opp Field 8"
             If User8 Is Nothing = False Then
                 Try
-                    ContactLength = ACTGetFieldLength("OPPORTUNITY FIELD 8", EntityType.Opportunity)
-                    If User8.Length > ContactLength And ContactLength > 0 Then User8 = Mid(User8, 1, ContactLength)
+                    FieldLength = ACTGetFieldLength("OPPORTUNITY FIELD 8", EntityType.Opportunity)
+                    If User8.Length > FieldLength And FieldLength > 0 Then User8 = Mid(User8, 1, FieldLength)
                 Catch ex As Exception
                 End Try
             End If
@@ -299,24 +297,24 @@ Partial Public Module ACTFMFunctions
             If ReferredBy Is Nothing = False Then
                 Try
                     ' The same length rule applies to the built-in fields.
-                    ContactLength = ACTGetFieldLength("Referred By", EntityType.Opportunity)
-                    If ReferredBy.Length > ContactLength And ContactLength > 0 Then ReferredBy = Mid(ReferredBy, 1, ContactLength)
+                    FieldLength = ACTGetFieldLength("Referred By", EntityType.Opportunity)
+                    If ReferredBy.Length > FieldLength And FieldLength > 0 Then ReferredBy = Mid(ReferredBy, 1, FieldLength)
                 Catch ex As Exception
                 End Try
             End If
             CurrentStep = "Reason"
             If Reason Is Nothing = False Then
                 Try
-                    ContactLength = ACTGetFieldLength("Reason", EntityType.Opportunity)
-                    If Reason.Length > ContactLength And ContactLength > 0 Then Reason = Mid(Reason, 1, ContactLength)
+                    FieldLength = ACTGetFieldLength("Reason", EntityType.Opportunity)
+                    If Reason.Length > FieldLength And FieldLength > 0 Then Reason = Mid(Reason, 1, FieldLength)
                 Catch ex As Exception
                 End Try
             End If
             CurrentStep = "Competitor"
             If Competitor Is Nothing = False Then
                 Try
-                    ContactLength = ACTGetFieldLength("Competitor", EntityType.Opportunity)
-                    If Competitor.Length > ContactLength And ContactLength > 0 Then Competitor = Mid(Competitor, 1, ContactLength)
+                    FieldLength = ACTGetFieldLength("Competitor", EntityType.Opportunity)
+                    If Competitor.Length > FieldLength And FieldLength > 0 Then Competitor = Mid(Competitor, 1, FieldLength)
                 Catch ex As Exception
                 End Try
             End If
@@ -336,23 +334,23 @@ Partial Public Module ACTFMFunctions
                 Dim u7 As Act.Framework.Opportunities.OpportunityFieldDescriptor = ACTGetDBFieldObject("OPPORTUNITY FIELD 7", "Opportunity", False, False)
                 Dim u8 As Act.Framework.Opportunities.OpportunityFieldDescriptor = ACTGetDBFieldObject("OPPORTUNITY FIELD 8", "Opportunity", False, False)
 
-                Dim opis() As OpportunityProductInfo
+                Dim ProductInfos() As OpportunityProductInfo
                 Try
 
                     ' There is one entry per product name, and the other product arrays are read
-                    ' by the same index. If ProductNames is Nothing, this throws and opis stays
+                    ' by the same index. If ProductNames is Nothing, this throws and ProductInfos stays
                     ' Nothing, which makes the first creation attempt fail. If another array is
                     ' shorter, the inner Catch skips the remaining fields of that product.
-                    ReDim opis(ProductNames.Length - 1)
+                    ReDim ProductInfos(ProductNames.Length - 1)
 
-                    For pn As Integer = 0 To opis.Length - 1
+                    For pn As Integer = 0 To ProductInfos.Length - 1
                         Try
-                            opis(pn).Name = GStr(ProductNames(pn))
-                            opis(pn).ItemNumber = GStr(ProductIDs(pn))
-                            opis(pn).Cost = GVal(ProductCost(pn))
-                            opis(pn).Price = GVal(ProductPrice(pn))
-                            opis(pn).Quantity = GVal(ProductQuantity(pn))
-                            opis(pn).Discount = GVal(ProductDiscount(pn))
+                            ProductInfos(pn).Name = GStr(ProductNames(pn))
+                            ProductInfos(pn).ItemNumber = GStr(ProductIDs(pn))
+                            ProductInfos(pn).Cost = GVal(ProductCost(pn))
+                            ProductInfos(pn).Price = GVal(ProductPrice(pn))
+                            ProductInfos(pn).Quantity = GVal(ProductQuantity(pn))
+                            ProductInfos(pn).Discount = GVal(ProductDiscount(pn))
                         Catch ex As Exception
                         End Try
                     Next
@@ -364,29 +362,29 @@ Partial Public Module ACTFMFunctions
                 ' product list, then with the minimal overload followed by setting each field on
                 ' its own.
                 Try
-                    Opp = ACTFM.Opportunities.CreateOpportunity(Name, NameTail & Details, MakeItPrivate, Contact, SA, OpenDate, estCloseDate, Probability, estCloseDate, CDec(OppTotal), Reason, OppStatus, RManager, Competitor, ReferredBy, _
+                    Opp = ACTFM.Opportunities.CreateOpportunity(Name, NameTail & Details, MakeItPrivate, Contact, OppStage, OpenDate, estCloseDate, Probability, estCloseDate, CDec(OppTotal), Reason, OppStatus, RManager, Competitor, ReferredBy, _
                                                      GetDataAsTypeForField(u1, User1), GetDataAsTypeForField(u2, User2), GetDataAsTypeForField(u3, User3), _
                                                      GetDataAsTypeForField(u4, User4), GetDataAsTypeForField(u5, User5), GetDataAsTypeForField(u6, User6), _
-                                                     GetDataAsTypeForField(u7, User7), GetDataAsTypeForField(u8, User8), opis, Groups, Companies, OpenDate)
+                                                     GetDataAsTypeForField(u7, User7), GetDataAsTypeForField(u8, User8), ProductInfos, Groups, Companies, OpenDate)
 
                 Catch ex As Exception
                     Try
-                        Opp = ACTFM.Opportunities.CreateOpportunity(Name, NameTail & Details, MakeItPrivate, Contact, SA, OpenDate, estCloseDate, Probability, estCloseDate, CDec(OppTotal), Reason, OppStatus, RManager, Competitor, ReferredBy, _
+                        Opp = ACTFM.Opportunities.CreateOpportunity(Name, NameTail & Details, MakeItPrivate, Contact, OppStage, OpenDate, estCloseDate, Probability, estCloseDate, CDec(OppTotal), Reason, OppStatus, RManager, Competitor, ReferredBy, _
                                                          GetDataAsTypeForField(u1, User1), GetDataAsTypeForField(u2, User2), GetDataAsTypeForField(u3, User3), _
                                                          GetDataAsTypeForField(u4, User4), GetDataAsTypeForField(u5, User5), GetDataAsTypeForField(u6, User6), _
                                                          GetDataAsTypeForField(u7, User7), GetDataAsTypeForField(u8, User8), blankOPI, Groups, Companies, OpenDate)
                     Catch ex2 As Exception
                         ' This minimal overload takes no details, so the details are kept in a
                         ' note linked to the contact, groups, companies and this opportunity.
-                        Opp = ACTFM.Opportunities.CreateOpportunity(Name, OppStatus, SA, estCloseDate, MakeItPrivate)
-                        Dim tempArray() As Act.Framework.Notes.NoteType = ACTFM.Notes.GetNoteTypes
+                        Opp = ACTFM.Opportunities.CreateOpportunity(Name, OppStatus, OppStage, estCloseDate, MakeItPrivate)
+                        Dim NoteTypes() As Act.Framework.Notes.NoteType = ACTFM.Notes.GetNoteTypes
                         Dim ti As Integer
                         Dim tempNoteType As NoteType
                         ' If several note types are called "Note", the last one is used. If none
                         ' is, tempNoteType stays Nothing.
-                        For ti = 0 To tempArray.Length - 1
-                            If tempArray(ti).Name = "Note" Then
-                                tempNoteType = tempArray(ti)
+                        For ti = 0 To NoteTypes.Length - 1
+                            If NoteTypes(ti).Name = "Note" Then
+                                tempNoteType = NoteTypes(ti)
                             End If
                         Next
                         ' This uses RManager.ID, so if the user lookup threw and RManager is
@@ -454,14 +452,13 @@ Partial Public Module ACTFMFunctions
                     '---------Add the products---------
                     CurrentStep = "Products"
                     If ProductNames Is Nothing = False Then
-                        Dim [cstr] As String
-                        ReDim tempOPI(ProductNames.Length - 1)
+                        Dim ProdName As String
                         For ci = 0 To ProductNames.Length - 1
                             Try
                                 ' The default name uses the zero-based index, so the first product
                                 ' is "Product 0". It is kept when the supplied name is empty or
                                 ' Nothing.
-                                [cstr] = "Product " & ci
+                                ProdName = "Product " & ci
                                 Dim ProdID As String = ""
                                 Dim ProdCost As Decimal = 0
                                 Dim ProdPrice As Decimal = 0
@@ -471,11 +468,11 @@ Partial Public Module ACTFMFunctions
 
                                 Try
                                     If ProductNames(ci).Length <> 0 Then
-                                        [cstr] = ProductNames(ci)
+                                        ProdName = ProductNames(ci)
 
                                     End If
                                 Catch ex As Exception
-                                    [cstr] = "Product " & ci
+                                    ProdName = "Product " & ci
                                 End Try
                                 Try
                                     ProdID = ProductIDs(ci)
@@ -509,7 +506,7 @@ Partial Public Module ACTFMFunctions
                                 Try
                                     ' A product the framework rejects is skipped, and the loop
                                     ' goes on with the rest.
-                                    Opp.AddProduct([cstr], ProdID, ProdCost, ProdPrice, ProdQuan, ProdDisc)
+                                    Opp.AddProduct(ProdName, ProdID, ProdCost, ProdPrice, ProdQuan, ProdDisc)
                                 Catch ex As Exception
                                 End Try
                             Catch ex As Exception

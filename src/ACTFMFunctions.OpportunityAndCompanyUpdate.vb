@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports Act.Framework.MutableEntities
 Imports Act.Framework
 Imports Act.Framework.Companies
 Imports Act.Framework.Conditions
@@ -50,17 +49,17 @@ Partial Public Module ACTFMFunctions
         ' Process and Stage are zero-based indexes into the active processes and that process's
         ' stages; a value out of range throws here, before any opportunity is created.
         stageObj = processObj(Process).Stages
-        Dim ChoosenStage As Stage = Nothing
-        ChoosenStage = stageObj(Stage)
+        Dim ChosenStage As Stage = Nothing
+        ChosenStage = stageObj(Stage)
 
-        Dim opnowner As User
+        Dim OppManager As User
 
         Try
-            ACTOpportunity = ACTFM.Opportunities.CreateOpportunity(Name, LinkTo, OpportunityStatus.Open, ChoosenStage, Probability, estCloseDate, MakeItPrivate)
+            ACTOpportunity = ACTFM.Opportunities.CreateOpportunity(Name, LinkTo, OpportunityStatus.Open, ChosenStage, Probability, estCloseDate, MakeItPrivate)
         Catch ex As Exception
             ' If the full overload throws, this one is used instead, so the opportunity is created
             ' without the LinkTo link and without the given Probability.
-            ACTOpportunity = ACTFM.Opportunities.CreateOpportunity(Name, OpportunityStatus.Open, ChoosenStage, estCloseDate, MakeItPrivate)
+            ACTOpportunity = ACTFM.Opportunities.CreateOpportunity(Name, OpportunityStatus.Open, ChosenStage, estCloseDate, MakeItPrivate)
         End Try
 
         'Below is for adding a product to an opportunity through a custom entity.
@@ -102,10 +101,10 @@ Partial Public Module ACTFMFunctions
             End Try
         End Try
 
-        opnowner = ACTFM.Users.GetUser(RecordManager)
+        OppManager = ACTFM.Users.GetUser(RecordManager)
         Try
             ' A failed SetManager is ignored and the manager is left as it was.
-            ACTOpportunity.SetManager(opnowner, ACTFM.Features)
+            ACTOpportunity.SetManager(OppManager, ACTFM.Features)
         Catch ex As Exception
 
         End Try
@@ -207,7 +206,7 @@ Partial Public Module ACTFMFunctions
         End If
         ' The SetData calls above only stage values; this call writes them all to the record, so
         ' it must come last.
-        CType(Company, MutableEntity).Update() 'Go
+        Company.Update() 'Go
         Return Company
     End Function
 
