@@ -13,7 +13,7 @@ Partial Public Module ACTFMFunctions
             Dim sWhere As String = "dimming stuff"
 
             Dim MyFilter() As Act.Framework.Activities.ActivityFieldDescriptor = Nothing
-            Dim MyPendOpp() As Act.Framework.Activities.ActivityInFilterCriteria = Nothing
+            Dim MyFilterCriteria() As Act.Framework.Activities.ActivityInFilterCriteria = Nothing
 
             If FilterFields IsNot Nothing Then
                 ' FilterValues is read by the same index as FilterFields, so it must hold at least
@@ -25,25 +25,25 @@ Partial Public Module ACTFMFunctions
                     MyFilter(i) = New Act.Framework.Activities.ActivityFieldDescriptor(FilterField)
                     i += 1
                 Next
-                ' MyPendOpp gets one slot more than MyFilter. The loop fills the caller's pairs,
-                ' and the last slot holds the fixed field 40 criterion. With 2 filter fields the
-                ' length is 3, the loop fills 0 and 1, and j ends at 2.
-                ReDim MyPendOpp(MyFilter.Length)
+                ' MyFilterCriteria gets one slot more than MyFilter. The loop fills the caller's
+                ' pairs, and the last slot holds the fixed IsCleared criterion. With 2 filter fields
+                ' the length is 3, the loop fills 0 and 1, and j ends at 2.
+                ReDim MyFilterCriteria(MyFilter.Length)
                 Dim j As Integer
-                For j = 0 To MyPendOpp.Length - 2
+                For j = 0 To MyFilterCriteria.Length - 2
                     sWhere = "Defining MyFilter"
-                    MyPendOpp(j) = New Act.Framework.Activities.ActivityInFilterCriteria(MyFilter(j), FilterValues(j))
+                    MyFilterCriteria(j) = New Act.Framework.Activities.ActivityInFilterCriteria(MyFilter(j), FilterValues(j))
                 Next
-                Dim AF As New Act.Framework.Activities.ActivityFieldDescriptor(CType(40, Act.Framework.Activities.ActivityField))
-                MyPendOpp(j) = New Act.Framework.Activities.ActivityInFilterCriteria(AF, New Byte() {0, 1})
+                Dim AF As New Act.Framework.Activities.ActivityFieldDescriptor(Act.Framework.Activities.ActivityField.IsCleared)
+                MyFilterCriteria(j) = New Act.Framework.Activities.ActivityInFilterCriteria(AF, New Byte() {0, 1})
 
             Else
                 sWhere = "setting up MyFilter from nothing"
-                ReDim MyPendOpp(0)
-                ' Without caller filters the field 40 criterion is still applied, so it is always
+                ReDim MyFilterCriteria(0)
+                ' Without caller filters the IsCleared criterion is still applied, so it is always
                 ' part of the query.
-                Dim AF As New Act.Framework.Activities.ActivityFieldDescriptor(CType(40, Act.Framework.Activities.ActivityField))
-                MyPendOpp(0) = New Act.Framework.Activities.ActivityInFilterCriteria(AF, New Byte() {0, 1})
+                Dim AF As New Act.Framework.Activities.ActivityFieldDescriptor(Act.Framework.Activities.ActivityField.IsCleared)
+                MyFilterCriteria(0) = New Act.Framework.Activities.ActivityInFilterCriteria(AF, New Byte() {0, 1})
             End If
             Dim i2 As Integer = 0
 
@@ -51,12 +51,12 @@ Partial Public Module ACTFMFunctions
             Dim MyActivity As Act.Framework.Activities.Activity
 
             sWhere = "setting up the sort"
-            Dim FieldDesc As Act.Framework.Activities.ActivityFieldDescriptor = New Act.Framework.Activities.ActivityFieldDescriptor(CType(46, Act.Framework.Activities.ActivityField))
+            Dim FieldDesc As Act.Framework.Activities.ActivityFieldDescriptor = New Act.Framework.Activities.ActivityFieldDescriptor(Act.Framework.Activities.ActivityField.StartTime)
             Dim MySort As New Act.Framework.Activities.ActivitySortCriteria(FieldDesc, Nothing)
             sWhere = "Getting the actual aList"
             ' The query is widened by two days on each side. The overlap check below trims the
             ' result back to StartDT and EndDT.
-            Dim aList As Act.Framework.Activities.ActivityList = ACTFM.Activities.GetActivityList(MySort, MyPendOpp, StartDT.AddDays(-2), EndDT.AddDays(2))
+            Dim aList As Act.Framework.Activities.ActivityList = ACTFM.Activities.GetActivityList(MySort, MyFilterCriteria, StartDT.AddDays(-2), EndDT.AddDays(2))
             ' This is sized for every fetched activity. Only the first tmpCount slots get filled,
             ' and the trailing Nothing slots are skipped below.
             Dim tmpAct(aList.Count - 1) As Act.Framework.Activities.Activity
@@ -65,8 +65,8 @@ Partial Public Module ACTFMFunctions
             'Going through the activities
             sWhere = "Going through the activities to make sure they're all what we want"
             For i3 As Integer = 0 To aList.Count - 1
-                Dim DT3 As Date
-                Dim DT4 As Date
+                Dim ActivityStart As Date
+                Dim ActivityEnd As Date
                 Dim TimeS As String
                 Dim TimeE As String
                 ' An activity with no displayed time is treated as running from midnight of its
@@ -80,12 +80,12 @@ Partial Public Module ACTFMFunctions
                 End If
                 ' The date part comes from OccurTime and the time part from the displayed time
                 ' string. The two are joined and parsed with CDate.
-                DT3 = CDate(Format(aList(i3).OccurTime, "yyyy-MM-dd") & " " & TimeS)
-                DT4 = CDate(Format(aList(i3).OccurEndTime, "yyyy-MM-dd") & " " & TimeE)
+                ActivityStart = CDate(Format(aList(i3).OccurTime, "yyyy-MM-dd") & " " & TimeS)
+                ActivityEnd = CDate(Format(aList(i3).OccurEndTime, "yyyy-MM-dd") & " " & TimeE)
                 ' The overlap test is inclusive. An activity is kept when it ends at or after
                 ' StartDT and starts at or before EndDT, so one ending exactly at StartDT is kept.
-                If DT4.Ticks >= StartDT.Ticks _
-                    AndAlso DT3.Ticks <= EndDT.Ticks Then
+                If ActivityEnd.Ticks >= StartDT.Ticks _
+                    AndAlso ActivityStart.Ticks <= EndDT.Ticks Then
                     tmpAct(tmpCount) = aList(i3)
                     tmpCount += 1
                 End If
@@ -119,10 +119,9 @@ Partial Public Module ACTFMFunctions
                     End If
                 Next
 
-                ' The returned list is built with the same field 46 descriptor that sorted the
+                ' The returned list is built with the same StartTime descriptor that sorted the
                 ' query.
-                Dim aReturn As New Act.Framework.Activities.ActivityList(tmpActivities, FieldDesc, Nothing)
-                Return aReturn
+                Return New Act.Framework.Activities.ActivityList(tmpActivities, FieldDesc, Nothing)
             End If
         Catch e As Exception
             Return Nothing
@@ -137,7 +136,7 @@ Partial Public Module ACTFMFunctions
     ''' </summary>
     Public Function ACTGetHistories(ByVal StartDT As Date, ByVal EndDT As Date, ByVal ForEntityType As String, Optional ByVal HistoryTypes() As Act.Framework.Histories.HistoryType = Nothing) As ArrayList
 
-        On Error GoTo L0
+        On Error GoTo Error_Handler
 
         Dim sWhere As String = "Getting the hList"
 
@@ -198,26 +197,26 @@ Partial Public Module ACTFMFunctions
         ' not change while a For Each runs over it.
         Dim alToRemove As New ArrayList
 
-        Dim noFind As Boolean = False
-        Dim Haz As Act.Framework.Histories.HistoryType
+        Dim TypeFound As Boolean = False
+        Dim HistType As Act.Framework.Histories.HistoryType
 
         sWhere = "Filtering types"
 
         For Each Hist In Histories
             If HistoryTypes IsNot Nothing Then
-                For Each Haz In HistoryTypes
+                For Each HistType In HistoryTypes
                     ' Types are compared with Is, so a history's type must be the same object as
                     ' an entry in HistoryTypes.
-                    If Hist.HistoryType Is Haz Then
-                        noFind = True
+                    If Hist.HistoryType Is HistType Then
+                        TypeFound = True
                         Exit For
                     End If
                 Next
-                If noFind = False Then
+                If TypeFound = False Then
                     alToRemove.Add(Hist)
                 Else
-                    ' noFind is reset so the next history starts unmatched.
-                    noFind = False
+                    ' TypeFound is reset so the next history starts unmatched.
+                    TypeFound = False
                 End If
             End If
         Next
@@ -239,10 +238,10 @@ Partial Public Module ACTFMFunctions
             Histories.Remove(Hist)
         Next
 
-        ' This returns before L0, so the error block runs only through On Error.
+        ' This returns before Error_Handler, so the error block runs only through On Error.
         Return Histories
 
-L0:
+Error_Handler:
         MsgBox("ACTGetHistories:  " & Err.Description & vbCrLf & "Error occurred while " & sWhere)
         Return Nothing
     End Function
@@ -292,7 +291,7 @@ L0:
     ''' </summary>
     Public Function ACTGetOpportunities(ByVal FieldName() As String, ByVal FieldValue() As Object, ByVal JoiningOperator() As Act.Framework.Lookups.LogicalOperator, ByVal SearchType() As Act.Framework.Lookups.OperatorEnum, ByVal LeftParens() As Byte, ByVal RightParens() As Byte, Optional ByVal SortCriteria() As Act.Shared.Collections.SortCriteria = Nothing) As Act.Framework.Opportunities.OpportunityList
 
-        Dim sItem As String
+        Dim sCriteriaText As String
         Dim col As Act.Framework.Lookups.CriteriaColumn = Nothing
         Dim sWhere As String = "Dimming Everything"
         Dim search(FieldName.Length - 1) As Act.Framework.Lookups.Criteria
@@ -361,19 +360,19 @@ L0:
                 End If
 
                 sWhere = "Setting lCriteria(" & i & ")"
-                ' For search types 100 and 101 the value is ValueEnum 100, and the field's type is
-                ' not looked up.
-                If SearchType(i) = 100 Or SearchType(i) = 101 Then
-                    v = CType(100, Act.Framework.Lookups.ValueEnum)
+                ' For ContainsData and DoesNotContainData the value is ValueEnum.Nothing, and the
+                ' field's type is not looked up.
+                If SearchType(i) = Act.Framework.Lookups.OperatorEnum.ContainsData Or SearchType(i) = Act.Framework.Lookups.OperatorEnum.DoesNotContainData Then
+                    v = Act.Framework.Lookups.ValueEnum.Nothing
                 Else
                     OppFieldDesc = ACTGetDBFieldObject(FieldName(i), "Opportunity", False, False)
-                    ' For field type 0 the value becomes ValueEnum 1 or 2 from GBool.
-                    ' FieldValue(i) is overwritten with it.
-                    If OppFieldDesc.ACTFieldType = 0 Then
+                    ' For a Boolean field the value becomes ValueEnum.True or ValueEnum.False from
+                    ' GBool. FieldValue(i) is overwritten with it.
+                    If OppFieldDesc.ACTFieldType = Act.Framework.Database.FieldDataType.Boolean Then
                         If General.GBool(FieldValue(i)) Then
-                            v = CType(1, Act.Framework.Lookups.ValueEnum)
+                            v = Act.Framework.Lookups.ValueEnum.True
                         Else
-                            v = CType(2, Act.Framework.Lookups.ValueEnum)
+                            v = Act.Framework.Lookups.ValueEnum.False
                         End If
                         FieldValue(i) = v
                     Else
@@ -390,15 +389,16 @@ L0:
                         End If
                     End If
                 End If
-                ' An empty or Nothing value switches SearchType(i) to 101 unless it is 100, or to 100
-                ' when it is NotEqual (4). This change is written back into the caller's array.
+                ' An empty or Nothing value switches SearchType(i) to DoesNotContainData unless it is
+                ' ContainsData, or to ContainsData when it is NotEqual. This change is written back
+                ' into the caller's array.
                 ' Only text can be empty, so a yes/no, number or date value is not compared with ""
                 ' (that would throw).
-                If (FieldValue(i) Is Nothing OrElse (TypeOf FieldValue(i) Is String AndAlso CStr(FieldValue(i)) = "")) And (Not SearchType(i) = 100) Then
-                    SearchType(i) = If(SearchType(i) = 4, 100, 101)
-                    v = CType(100, Act.Framework.Lookups.ValueEnum)
-                ElseIf SearchType(i) = 100 Then
-                    v = CType(100, Act.Framework.Lookups.ValueEnum)
+                If (FieldValue(i) Is Nothing OrElse (TypeOf FieldValue(i) Is String AndAlso CStr(FieldValue(i)) = "")) And (Not SearchType(i) = Act.Framework.Lookups.OperatorEnum.ContainsData) Then
+                    SearchType(i) = If(SearchType(i) = Act.Framework.Lookups.OperatorEnum.NotEqual, Act.Framework.Lookups.OperatorEnum.ContainsData, Act.Framework.Lookups.OperatorEnum.DoesNotContainData)
+                    v = Act.Framework.Lookups.ValueEnum.Nothing
+                ElseIf SearchType(i) = Act.Framework.Lookups.OperatorEnum.ContainsData Then
+                    v = Act.Framework.Lookups.ValueEnum.Nothing
                 End If
                 search(i) = New Act.Framework.Lookups.Criteria(JoiningOperator(i), LeftParens(i), RightParens(i), col, SearchType(i), v)
                 ' col is cleared so the fallback search for the next field is not skipped by a
@@ -423,14 +423,14 @@ L0:
             ' Lists every criterion with its raw inputs so the message shows the whole search that
             ' failed.
             For v1 = 0 To search.Length - 1
-                sItem = sItem & _
+                sCriteriaText = sCriteriaText & _
                     "Criteria(" & v1 & ") = New Criteria(" & JoiningOperator(v1).ToString & _
                     ", (" & CStr(LeftParens(v1)) & "), (" & CStr(RightParens(v1)) & _
                     "), " & FieldName(v1) & _
                     ", " & SearchType(v1).ToString & ", " & FieldValue(v1) & ")" & vbCrLf
             Next
             MsgBox("ACTGetContacts:  " & exErr.Message & vbCrLf & "Error occurred while " & sWhere & _
-                   vbCrLf & sItem & vbCrLf & "There are " & search.Length & " criteria total." & vbCrLf & _
+                   vbCrLf & sCriteriaText & vbCrLf & "There are " & search.Length & " criteria total." & vbCrLf & _
                     exErr.StackTrace)
         End Try
     End Function

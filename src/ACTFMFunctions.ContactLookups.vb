@@ -280,7 +280,7 @@ Error_Handler:
         Dim cCol As Act.Framework.Lookups.CriteriaColumn
         Dim cLook As Act.Framework.Lookups.ContactLookup
         Dim lCriteria(FieldName.Length - 1) As Act.Framework.Lookups.Criteria
-        Dim xx As String
+        Dim myCriteriaText As String
 
         Try
             myMessage = "Doing the for i = 0 stuff"
@@ -379,7 +379,7 @@ Error_Handler:
             End If
 
             For i = 0 To lCriteria.Length - 1
-                xx &= "Criteria(" & i & ") = New Criteria(" & JoiningOperator(i).ToString() & ", (" & LeftParens(i) & "), (" & _
+                myCriteriaText &= "Criteria(" & i & ") = New Criteria(" & JoiningOperator(i).ToString() & ", (" & LeftParens(i) & "), (" & _
                             RightParens(i) & "), " & FieldName(i) & ", " & _
                             SearchType(i).ToString() & ", " & FieldValue(i) & ")" & vbNewLine
             Next
@@ -389,11 +389,11 @@ Error_Handler:
             ' On failure every criterion is written out as text for the message box. This reads
             ' each parallel array up to lCriteria.Length.
             For i = 0 To lCriteria.Length - 1
-                xx &= "Criteria(" & i & ") = New Criteria(" & JoiningOperator(i).ToString() & ", (" & LeftParens(i) & "), (" & _
+                myCriteriaText &= "Criteria(" & i & ") = New Criteria(" & JoiningOperator(i).ToString() & ", (" & LeftParens(i) & "), (" & _
                             RightParens(i) & "), " & FieldName(i) & ", " & _
                             SearchType(i).ToString() & ", " & FieldValue(i) & ")" & vbNewLine
             Next
-            MsgBox("ACTGetContacts:  " & ex.Message & vbCrLf & "Error occurred while " & myMessage & vbCrLf & xx & vbCrLf & "There are " & lCriteria.Length & " criteria total." & vbCrLf & ex.StackTrace)
+            MsgBox("ACTGetContacts:  " & ex.Message & vbCrLf & "Error occurred while " & myMessage & vbCrLf & myCriteriaText & vbCrLf & "There are " & lCriteria.Length & " criteria total." & vbCrLf & ex.StackTrace)
         End Try
     End Function
 #End Region

@@ -21,13 +21,12 @@ Partial Public Module ACTFMFunctions
         Dim ThisRow As DataRow
         Dim Oper() As LogicalOperator = New LogicalOperator((iCount - 1)) {}
         Dim i As Integer
-        Dim bX() As Byte
-        Dim bY() As Byte
+        Dim LeftParens() As Byte
+        Dim RightParens() As Byte
         Dim SearchType() As OperatorEnum = New OperatorEnum((iCount - 1)) {}
-        Dim lFields As ContactList
 
-        ReDim bX(iCount - 1)
-        ReDim bY(iCount - 1)
+        ReDim LeftParens(iCount - 1)
+        ReDim RightParens(iCount - 1)
         For i = 0 To (iCount - 1)
             ThisRow = ThisTable.Rows(i)
             ' Column layout relied on here and below: 2 = field name, 3 = operator text, 4 =
@@ -74,23 +73,20 @@ Partial Public Module ACTFMFunctions
             ' Columns 0 and 5 hold the parenthesis text for the row; only its length is used,
             ' as the count of opening and closing parentheses. A string longer than 255
             ' characters overflows Byte and throws.
-            bX(i) = CStr(ThisRow.Item(0)).Length
-            bY(i) = CStr(ThisRow.Item(5)).Length
+            LeftParens(i) = CStr(ThisRow.Item(0)).Length
+            RightParens(i) = CStr(ThisRow.Item(5)).Length
         Next
-        lFields = ACTGetContacts(sFields, oValue, Oper, SearchType, bX, bY)
-        Return lFields
+        Return ACTGetContacts(sFields, oValue, Oper, SearchType, LeftParens, RightParens)
     End Function
 
     Public Function ACTGetSecondaryLookupFields() As CriteriaColumn()
         Dim MyEntity As Entity
         Dim Fields() As CriteriaColumn
-        Dim Result As CriteriaColumn
         Dim Results() As CriteriaColumn
         Dim i As Integer
 
         MyEntity = ACTFM.SchemaMetaData.EntityByName.Item("CONTACT")
         Fields = ACTFM.Lookups.GetColumnsByEntity(MyEntity)
-        Result = Nothing
         Dim lc As New List(Of CriteriaColumn)
         For i = 0 To (Fields.Length - 1)
             ' A column is kept when its display name matches "Secondary" or "Any" according to
@@ -111,38 +107,38 @@ Partial Public Module ACTFMFunctions
             EmailAddresses = New ArrayList()
         End If
         Try
-            Dim MyList As ArrayList
-            MyList = ACTGetEmailFieldsForEntity(EntityType.Contact)
+            Dim MyEmailFields As ArrayList
+            MyEmailFields = ACTGetEmailFieldsForEntity(EntityType.Contact)
             ' lCount is the highest index, not a count. For example, 2 e-mail fields and 3
             ' addresses give 5, and IncludeSecondary adds 3 to make 8, so the arrays below
             ' hold 9 slots.
-            Dim lCount As Integer = ((MyList.Count * EmailAddresses.Count) - 1)
+            Dim lCount As Integer = ((MyEmailFields.Count * EmailAddresses.Count) - 1)
             If IncludeSecondary Then
                 lCount += EmailAddresses.Count
             End If
-            Dim MyArray As New List(Of String)
+            Dim MyFieldNames As New List(Of String)
             Dim MyValue As New List(Of String)
             Dim MyOper() As LogicalOperator = New LogicalOperator(lCount) {}
             Dim i As Integer
             Dim x As Integer
             Dim iCount As Integer
-            Dim bX() As Byte
-            Dim bY() As Byte
+            Dim LeftParens() As Byte
+            Dim RightParens() As Byte
             Dim SearchType() As OperatorEnum = New OperatorEnum(lCount) {}
             Dim MyContacts As ContactList
-            ReDim bX(lCount)
-            ReDim bY(lCount)
+            ReDim LeftParens(lCount)
+            ReDim RightParens(lCount)
 
-            For i = 0 To MyList.Count - 1
+            For i = 0 To MyEmailFields.Count - 1
                 For x = 0 To EmailAddresses.Count - 1
-                    MyArray.Add(MyList(i).DisplayName.ToString())
+                    MyFieldNames.Add(MyEmailFields(i).DisplayName.ToString())
                     MyValue.Add(CStr(EmailAddresses(x)))
                     MyOper(iCount) = LogicalOperator.Or
                     SearchType(iCount) = OperatorEnum.EqualTo
                     ' A parenthesis count of 0 means the e-mail criteria are not grouped; they
                     ' form one flat Or chain.
-                    bX(iCount) = CByte(0)
-                    bY(iCount) = CByte(0)
+                    LeftParens(iCount) = CByte(0)
+                    RightParens(iCount) = CByte(0)
                     iCount = iCount + 1
                 Next
             Next
@@ -159,14 +155,14 @@ Partial Public Module ACTFMFunctions
                     End If
                 Next
                 For i = 0 To EmailAddresses.Count - 1
-                    'Add secondary email criteria to MyArray, MyOper, MyValue, and SearchType
+                    'Add secondary email criteria to MyFieldNames, MyOper, MyValue, and SearchType
                     Dim secCount As Integer = lCount - (EmailAddresses.Count - 1 - i)
-                    MyArray.Add(SecCol.DisplayName.ToString())
+                    MyFieldNames.Add(SecCol.DisplayName.ToString())
                     MyValue.Add(CStr(EmailAddresses(i)))
                     MyOper(secCount) = LogicalOperator.Or
                     SearchType(secCount) = OperatorEnum.EqualTo
-                    bX(secCount) = CByte(0)
-                    bY(secCount) = CByte(0)
+                    LeftParens(secCount) = CByte(0)
+                    RightParens(secCount) = CByte(0)
                 Next
             End If
 
@@ -174,7 +170,7 @@ Partial Public Module ACTFMFunctions
             ' chain. With no addresses there are no slots, and the lookup finds no one.
             If MyOper.Length > 0 Then MyOper(MyOper.Length - 1) = LogicalOperator.None
 
-            MyContacts = ACTGetContacts(MyArray.ToArray, MyValue.ToArray(), MyOper, SearchType, bX, bY)
+            MyContacts = ACTGetContacts(MyFieldNames.ToArray, MyValue.ToArray(), MyOper, SearchType, LeftParens, RightParens)
             ACTGetContactsByEmail = MyContacts
         Catch ex As Exception
             Throw ex
@@ -277,13 +273,12 @@ err_Handler:
         Dim ThisRow As DataRow
         Dim Oper() As LogicalOperator = New LogicalOperator((iCount - 1)) {}
         Dim i As Integer
-        Dim bX() As Byte
-        Dim bY() As Byte
+        Dim LeftParens() As Byte
+        Dim RightParens() As Byte
         Dim SearchType() As OperatorEnum = New OperatorEnum((iCount - 1)) {}
-        Dim lFields As GroupList
 
-        ReDim bX(iCount - 1)
-        ReDim bY(iCount - 1)
+        ReDim LeftParens(iCount - 1)
+        ReDim RightParens(iCount - 1)
 
         For i = 0 To (iCount - 1)
             ThisRow = ThisTable.Rows(i)
@@ -326,14 +321,13 @@ err_Handler:
             End Select
             ' The parenthesis text lengths become Byte counts, so text over 255 characters
             ' throws.
-            bX(i) = CStr(ThisRow.Item(0)).Length
-            bY(i) = CStr(ThisRow.Item(5)).Length
+            LeftParens(i) = CStr(ThisRow.Item(0)).Length
+            RightParens(i) = CStr(ThisRow.Item(5)).Length
         Next
 
         ' The group overload takes strings, so values are converted first. Convert.ToString
         ' turns DBNull and Nothing into an empty string, which the overload treats as an
         ' empty-field test.
-        lFields = ACTGetGroups(sFields, Array.ConvertAll(Of Object, String)(oValue, Function(v) Convert.ToString(v)), Oper, SearchType, bX, bY)
-        Return lFields
+        Return ACTGetGroups(sFields, Array.ConvertAll(Of Object, String)(oValue, Function(v) Convert.ToString(v)), Oper, SearchType, LeftParens, RightParens)
     End Function
 End Module
