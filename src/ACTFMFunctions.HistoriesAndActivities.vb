@@ -70,7 +70,7 @@ LocalErr:
             ' returns False. An empty string means no attachment.
             If AttachmentPath.Length > 0 Then
                 If AttachmentExists Then
-                    Attachment = ACTFM.SupplementalFileManager.CreateAttachment(CType(2, ACT.Framework.SupplementalFiles.AttachmentMate), AttachmentPath, JustTheFilename(AttachmentPath), False)
+                    Attachment = ACTFM.SupplementalFileManager.CreateAttachment(ACT.Framework.SupplementalFiles.AttachmentMate.History, AttachmentPath, JustTheFilename(AttachmentPath), False)
                 Else
                     Dim WshShell As Object = CreateObject("WScript.Shell")
                     Dim oShellLink As Object = Nothing
@@ -98,7 +98,7 @@ LocalErr:
 
                     ' When AttachmentExists is False, the history carries a .lnk shortcut that
                     ' points at AttachmentPath rather than a copy of the file.
-                    Attachment = ACTFM.SupplementalFileManager.CreateAttachment(CType(2, ACT.Framework.SupplementalFiles.AttachmentMate), HistoryAttachmentPath, JustTheFilename(HistoryAttachmentPath), False)
+                    Attachment = ACTFM.SupplementalFileManager.CreateAttachment(ACT.Framework.SupplementalFiles.AttachmentMate.History, HistoryAttachmentPath, JustTheFilename(HistoryAttachmentPath), False)
                 End If
 
             End If
@@ -151,21 +151,20 @@ LocalErr:
 
         ' The lookup returns Nothing when no contact matches, and that case is reported as a
         ' message, not as an error.
-        Dim Contact As ACT.Framework.Contacts.Contact = ACTGetContact(ContactSearchFieldName, ContactSearchValue, CType(3, Act.Framework.Lookups.OperatorEnum))
+        Dim Contact As ACT.Framework.Contacts.Contact = ACTGetContact(ContactSearchFieldName, ContactSearchValue, Act.Framework.Lookups.OperatorEnum.Equal)
         If Contact Is Nothing Then
             Return "Could not find a contact with " & ContactSearchValue & " in the " & ContactSearchFieldName & " field."
         End If
 
         Dim AttachmentHistoryType As ACT.Framework.Histories.HistoryType = ACTFM.Histories.GetHistoryType(HistoryType)
 
-        Dim AttachmentNote As ACT.Framework.Histories.History
+        Dim AttachmentHistory As ACT.Framework.Histories.History
 
-        Dim AttachmentRegarding As String = Regarding
-        Attachment = ACTFM.SupplementalFileManager.CreateAttachment(CType(2, ACT.Framework.SupplementalFiles.AttachmentMate), File, AttachmentRegarding, False)
+        Attachment = ACTFM.SupplementalFileManager.CreateAttachment(ACT.Framework.SupplementalFiles.AttachmentMate.History, File, Regarding, False)
 
         ' Start and end are both TimeStamp, so the history has zero duration.
-        AttachmentNote = ACTFM.Histories.CreateHistory(Contact, Guid.Empty, AttachmentHistoryType, False, TimeStamp, TimeStamp, Regarding, Details, Attachment)
-        AttachmentNote.Update()
+        AttachmentHistory = ACTFM.Histories.CreateHistory(Contact, Guid.Empty, AttachmentHistoryType, False, TimeStamp, TimeStamp, Regarding, Details, Attachment)
+        AttachmentHistory.Update()
 
         Return True
 LocalErr:
@@ -178,12 +177,11 @@ LocalErr:
 
         Dim AttachmentHistoryType As ACT.Framework.Histories.HistoryType = ACTFM.Histories.GetHistoryType(HistoryType)
 
-        Dim AttachmentNote As ACT.Framework.Histories.History
-        Dim AttachmentRegarding As String = Regarding
-        Attachment = ACTFM.SupplementalFileManager.CreateAttachment(CType(2, ACT.Framework.SupplementalFiles.AttachmentMate), File, AttachmentRegarding, False)
+        Dim AttachmentHistory As ACT.Framework.Histories.History
+        Attachment = ACTFM.SupplementalFileManager.CreateAttachment(ACT.Framework.SupplementalFiles.AttachmentMate.History, File, Regarding, False)
 
-        AttachmentNote = ACTFM.Histories.CreateHistory(Contact, Guid.Empty, AttachmentHistoryType, False, TimeStamp, TimeStamp, Regarding, Details, Attachment)
-        AttachmentNote.Update()
+        AttachmentHistory = ACTFM.Histories.CreateHistory(Contact, Guid.Empty, AttachmentHistoryType, False, TimeStamp, TimeStamp, Regarding, Details, Attachment)
+        AttachmentHistory.Update()
 
         Return True
 LocalErr:
@@ -196,18 +194,17 @@ LocalErr:
 
         Dim AttachmentHistoryType As ACT.Framework.Histories.HistoryType = ACTFM.Histories.GetHistoryType(HistoryType)
 
-        Dim AttachmentNote As ACT.Framework.Histories.History
-        Dim AttachmentRegarding As String = Regarding
-        Attachment = ACTFM.SupplementalFileManager.CreateAttachment(CType(2, ACT.Framework.SupplementalFiles.AttachmentMate), File, AttachmentRegarding, False)
+        Dim AttachmentHistory As ACT.Framework.Histories.History
+        Attachment = ACTFM.SupplementalFileManager.CreateAttachment(ACT.Framework.SupplementalFiles.AttachmentMate.History, File, Regarding, False)
 
         ' The end time is TimeStamp plus Duration seconds. For example, 90 ends one and a half
         ' minutes after the start, and the default 0 gives zero length.
-        AttachmentNote = ACTFM.Histories.CreateHistory(Contacts, Guid.Empty, AttachmentHistoryType, False, TimeStamp, TimeStamp.AddSeconds(Duration), Regarding, Details, Attachment)
+        AttachmentHistory = ACTFM.Histories.CreateHistory(Contacts, Guid.Empty, AttachmentHistoryType, False, TimeStamp, TimeStamp.AddSeconds(Duration), Regarding, Details, Attachment)
         ' Nothing or empty lists are skipped, so the history keeps the lists CreateHistory gave
         ' it.
-        If Not ComList Is Nothing AndAlso ComList.Count > 0 Then AttachmentNote.CompanyList = ComList
-        If Not GList Is Nothing AndAlso GList.Count > 0 Then AttachmentNote.GroupList = GList
-        AttachmentNote.Update()
+        If Not ComList Is Nothing AndAlso ComList.Count > 0 Then AttachmentHistory.CompanyList = ComList
+        If Not GList Is Nothing AndAlso GList.Count > 0 Then AttachmentHistory.GroupList = GList
+        AttachmentHistory.Update()
 
         Return True
 LocalErr:
@@ -240,9 +237,9 @@ LocalErr:
 
 
         Dim MyCDG As ACT.Framework.CalendarDelegates.CalendarDelegateGrantor
-        For Each Use As ACT.Framework.Users.User In ACTFM.Users.Users
-            If Use.DisplayName = RecordManager Then
-                MyCDG = ACTFM.CalendarDelegates.GetCalendarDelegateGrantorByAccessorId(Use.MyRecord)
+        For Each User As ACT.Framework.Users.User In ACTFM.Users.Users
+            If User.DisplayName = RecordManager Then
+                MyCDG = ACTFM.CalendarDelegates.GetCalendarDelegateGrantorByAccessorId(User.MyRecord)
                 Exit For
             End If
         Next
@@ -282,9 +279,9 @@ LocalErr:
 
 
             Dim MyCDG As ACT.Framework.CalendarDelegates.CalendarDelegateGrantor
-            For Each Use As ACT.Framework.Users.User In ACTFM.Users.Users
-                If Use.DisplayName = RecordManager Then
-                    MyCDG = ACTFM.CalendarDelegates.GetCalendarDelegateGrantorByAccessorId(Use.MyRecord)
+            For Each User As ACT.Framework.Users.User In ACTFM.Users.Users
+                If User.DisplayName = RecordManager Then
+                    MyCDG = ACTFM.CalendarDelegates.GetCalendarDelegateGrantorByAccessorId(User.MyRecord)
                     Exit For
                 End If
             Next
@@ -332,14 +329,13 @@ LocalErr:
             NewActivityTemplate.LeadMinutes = AlarmLeadMinutes
         End If
 
-        Dim Users() As ACT.Framework.Users.User = ACTFM.Users.Users
         NewActivityTemplate.Details = Details
 
         ' Save the Template
         NewActivityTemplate.Update()
 
         ' Get the contact's activities to find the instance of the new activity.
-        Dim NewActivitiesCollection As Act.Framework.Activities.ActivityList = ACTFM.Activities.GetActivitiesForContact(Contact, CType(1, Act.Framework.Activities.FirstInstanceRestriction))
+        Dim NewActivitiesCollection As Act.Framework.Activities.ActivityList = ACTFM.Activities.GetActivitiesForContact(Contact, Act.Framework.Activities.FirstInstanceRestriction.FirstInstanceOnly)
         Dim NewActivity As Act.Framework.Activities.Activity = Nothing
         For i As Integer = 0 To NewActivitiesCollection.Count - 1
             ' The loop has no Exit, so if several entries share the ID, the last one is returned.
@@ -375,7 +371,6 @@ LocalErr:
             NewActivityTemplate.LeadMinutes = AlarmLeadMinutes
         End If
 
-        Dim Users() As ACT.Framework.Users.User = ACTFM.Users.Users
         NewActivityTemplate.Details = Details
 
         Return NewActivityTemplate
@@ -389,17 +384,17 @@ LocalErr:
             ' This defaults to the signed-in user. RecordManager is matched case-insensitively
             ' against display names only, and the first match wins. With no match, the activity
             ' stays with the current user.
-            Dim Use As Act.Framework.Users.User = ACTFM.CurrentUser
+            Dim RecordManagerUser As Act.Framework.Users.User = ACTFM.CurrentUser
             If RecordManager <> "" Then
                 For i As Integer = 0 To ACTFM.Users.Users.Length - 1
                     If ACTFM.Users.Users(i).DisplayName.ToUpper = RecordManager.ToUpper Then
-                        Use = ACTFM.Users.Users(i)
+                        RecordManagerUser = ACTFM.Users.Users(i)
                         Exit For
                     End If
                 Next
             End If
             ' Create the activity
-            NewActivityTemplate = ACTFM.Activities.CreateActivity(ActivityType, StartDateTime, EndDateTime, Use.ID)
+            NewActivityTemplate = ACTFM.Activities.CreateActivity(ActivityType, StartDateTime, EndDateTime, RecordManagerUser.ID)
 
             Dim Contact As Act.Framework.Contacts.Contact
             For Each Contact In Contacts
@@ -430,7 +425,7 @@ LocalErr:
             If FileBytes IsNot Nothing Then
                 ' Characters that Windows rejects in file names are stripped, except the
                 ' backslash. Example: "a/b:c?.pdf" becomes "abc.pdf" under the temp folder.
-                Dim TempFileNamePath As String = (Path.GetTempPath() & "\" & FileName.ToString.Replace(":", "").Replace("*", "").Replace("?", "").Replace("""", "").Replace("<", "").Replace(">", "").Replace("|", "").Replace("/", "")).Replace("\\", "\")
+                Dim TempFileNamePath As String = (Path.GetTempPath() & "\" & FileName.Replace(":", "").Replace("*", "").Replace("?", "").Replace("""", "").Replace("<", "").Replace(">", "").Replace("|", "").Replace("/", "")).Replace("\\", "\")
                 ' The extension is split off at its dot. Example: "C:\Temp\report.docx" gives
                 ' "C:\Temp\report" and ".docx".
                 Dim TempFileNamePart As String = Mid(TempFileNamePath, 1, Len(TempFileNamePath) - Len(Path.GetExtension(TempFileNamePath)))
@@ -446,8 +441,7 @@ LocalErr:
                 System.IO.File.WriteAllBytes(TempFileNamePath, FileBytes)
                 ' The file on disk may carry a counter suffix, but the attachment is labelled with
                 ' the caller's FileName.
-                Dim TempAttachment As ACT.Framework.SupplementalFiles.Attachment = ACTFM.SupplementalFileManager.CreateAttachment(CType(1, ACT.Framework.SupplementalFiles.AttachmentMate), TempFileNamePath, FileName, False)
-                NewActivityTemplate.Attachment = TempAttachment
+                NewActivityTemplate.Attachment = ACTFM.SupplementalFileManager.CreateAttachment(ACT.Framework.SupplementalFiles.AttachmentMate.Activity, TempFileNamePath, FileName, False)
             End If
 
             ' Add the companies to the activity
@@ -495,9 +489,9 @@ LocalErr:
 
 
         Dim MyCDG As ACT.Framework.CalendarDelegates.CalendarDelegateGrantor
-        For Each Use As ACT.Framework.Users.User In ACTFM.Users.Users
-            If Use.DisplayName = RecordManager Then
-                MyCDG = ACTFM.CalendarDelegates.GetCalendarDelegateGrantorByAccessorId(Use.MyRecord)
+        For Each User As ACT.Framework.Users.User In ACTFM.Users.Users
+            If User.DisplayName = RecordManager Then
+                MyCDG = ACTFM.CalendarDelegates.GetCalendarDelegateGrantorByAccessorId(User.MyRecord)
                 Exit For
             End If
         Next
@@ -551,7 +545,7 @@ LocalErr:
             ' When the caller passes no ActivityType, a standard type is used instead.
             If NewActivityTemplate.Type Is Nothing Then
                 ' If the Type is Nothing, then set it to a standard type
-                NewActivityTemplate.Type = ACTFM.Activities.GetActivityType(CType(2, Act.Framework.Activities.StandardActivityType))
+                NewActivityTemplate.Type = ACTFM.Activities.GetActivityType(Act.Framework.Activities.StandardActivityType.ToDo)
             End If
             NewActivityTemplate.IsTimeless = IsTimeless
 
@@ -560,12 +554,11 @@ LocalErr:
                 NewActivityTemplate.LeadMinutes = AlarmLeadMinutes
             End If
 
-            Dim RecordManagerUser As ACT.Framework.Users.User = Nothing
             Dim Users() As Act.Framework.Users.User = ACTFM.Users.Users
             Dim MyCDG As ACT.Framework.CalendarDelegates.CalendarDelegateGrantor = Nothing
             Dim ScheduledForCDG As ACT.Framework.CalendarDelegates.CalendarDelegateGrantor = Nothing
             Dim ScheduledForUser As ACT.Framework.Users.User = ACTFM.Users.GetUser(ScheduledFor)
-            Dim Priorty As ACT.Framework.Activities.ActivityPriority = ACTFM.Activities.GetActivityPriority(Priority)
+            Dim ActivityPriority As ACT.Framework.Activities.ActivityPriority = ACTFM.Activities.GetActivityPriority(Priority)
             Dim RecordUserID As Guid = Nothing
             Dim i, j As Integer
 
@@ -603,8 +596,8 @@ LocalErr:
             End If
 
             ' An unknown priority name leaves the template's default priority in place.
-            If Not Priorty Is Nothing Then
-                NewActivityTemplate.Priority = Priorty
+            If Not ActivityPriority Is Nothing Then
+                NewActivityTemplate.Priority = ActivityPriority
             End If
 
             NewActivityTemplate.Location = Location
@@ -647,12 +640,12 @@ LocalErr:
 
         ' Set MyCDG to the desired users CDG  
         Dim MyCDG As ACT.Framework.CalendarDelegates.CalendarDelegateGrantor = Nothing
-        Dim Use As Act.Framework.Users.User = Nothing
+        Dim User As Act.Framework.Users.User = Nothing
         ' Username must equal a display name exactly, including case.
-        For Each Use In ACTFM.Users.Users
-            If Use.DisplayName = Username Then
+        For Each User In ACTFM.Users.Users
+            If User.DisplayName = Username Then
                 Errmsg = "Setting MyCDG"
-                MyCDG = ACTFM.CalendarDelegates.GetCalendarDelegateGrantorByAccessorId(Use.MyRecord)
+                MyCDG = ACTFM.CalendarDelegates.GetCalendarDelegateGrantorByAccessorId(User.MyRecord)
                 Exit For
             End If
         Next

@@ -65,16 +65,16 @@ Partial Public Module ACTFMFunctions
   ''' <returns>String: The input string in reversed order</returns>
   ''' <remarks></remarks>
   Private Function strrev(ByVal Input As String) As String
-    Dim Temp As String = ""
+    Dim Reversed As String = ""
     Dim i As Integer
 
     For i = 0 To Input.Length - 1
       ' Mid is 1-based, so i = 0 takes the last character: "abc" gives "c", then "b", then "a". An
       ' empty string returns "".
-      Temp += Mid(Input, Input.Length - i, 1)
+      Reversed += Mid(Input, Input.Length - i, 1)
     Next
 
-    strrev = Temp
+    strrev = Reversed
   End Function
 
   ''' <summary>
@@ -89,15 +89,15 @@ Partial Public Module ACTFMFunctions
     ' holding Nothing. Array elements are copied into a new Object array, and Length and the index
     ' are late-bound.
     If TypeOf Something Is Array Then
-      Dim Temp(Something.Length - 1) As Object
+      Dim Result(Something.Length - 1) As Object
       For i = 0 To Something.length - 1
-        Temp(i) = Something(i)
+        Result(i) = Something(i)
       Next
-      Return Temp
+      Return Result
     Else
-      Dim Temp(0) As Object
-      Temp(0) = Something
-      Return Temp
+      Dim Result(0) As Object
+      Result(0) = Something
+      Return Result
     End If
   End Function
 
@@ -202,18 +202,6 @@ Partial Public Module ACTFMFunctions
     Dim ReturnTable As New System.Data.DataTable
     Dim Field As Object = Nothing
     Dim Item As Object = Nothing
-
-    Select Case List?.GetType().ToString()
-      Case "Act.Framework.Contacts.ContactList"
-        Item = CType(Item, Act.Framework.Contacts.Contact)
-        Field = CType(Field, Act.Framework.Contacts.ContactFieldDescriptor)
-      Case "Act.Framework.Groups.GroupList"
-        Item = CType(Item, Act.Framework.Groups.Group)
-        Field = CType(Field, Act.Framework.Groups.GroupFieldDescriptor)
-      Case "Act.Framework.Companies.CompanyList"
-        Item = CType(Item, Act.Framework.Companies.Company)
-        Field = CType(Field, Act.Framework.Companies.CompanyFieldDescriptor)
-    End Select
 
     ' Columns are keyed by DisplayName, so two descriptors with the same display name make
     ' Columns.Add throw. The columns are added even when List is Nothing, which returns a table
@@ -383,13 +371,11 @@ Partial Public Module ACTFMFunctions
     ' An attachment is made only when both the path and the display name are given. Either one
     ' alone produces a plain note and the other value is ignored.
     If AttachmentFilePath <> "" And AttachmentFileDisplayName <> "" Then
-      Dim MyAttachment As Act.Framework.SupplementalFiles.Attachment = ACTFM.SupplementalFileManager.CreateAttachment(CType(0, Act.Framework.SupplementalFiles.AttachmentMate), AttachmentFilePath, AttachmentFileDisplayName, False)
-      Dim MyContactManager As Act.Framework.Contacts.ContactManager
-      Dim MyNoteType As New Act.Framework.Notes.NoteType(CType(100, Act.Framework.Notes.SystemNoteType))
-      MyContactManager = ACTFM.Contacts
-      MyNote = ACTFM.Notes.CreateNote(MyNoteType, NoteText, NoteDateTime, PrivateNote, MyContactManager.GetContactAsContactList(Contact), MyAttachment)
+      Dim MyAttachment As Act.Framework.SupplementalFiles.Attachment = ACTFM.SupplementalFileManager.CreateAttachment(Act.Framework.SupplementalFiles.AttachmentMate.Note, AttachmentFilePath, AttachmentFileDisplayName, False)
+      Dim MyNoteType As New Act.Framework.Notes.NoteType(Act.Framework.Notes.SystemNoteType.Normal)
+      MyNote = ACTFM.Notes.CreateNote(MyNoteType, NoteText, NoteDateTime, PrivateNote, ACTFM.Contacts.GetContactAsContactList(Contact), MyAttachment)
     Else
-      Dim MyNoteType As New Act.Framework.Notes.NoteType(CType(100, Act.Framework.Notes.SystemNoteType))
+      Dim MyNoteType As New Act.Framework.Notes.NoteType(Act.Framework.Notes.SystemNoteType.Normal)
       MyNote = ACTFM.Notes.CreateNote(MyNoteType, NoteText, NoteDateTime, PrivateNote, Contact)
     End If
 
@@ -406,7 +392,7 @@ ErrorHandler:
   ''' </summary>
   Public Function ACTCreateNote(ByVal Contacts As Act.Framework.Contacts.ContactList, ByVal NoteDateTime As DateTime, ByVal NoteText As String, ByVal RecordManagerID As Guid) As Boolean
     On Error GoTo ErrorHandler
-    Dim MyNoteType As New Act.Framework.Notes.NoteType(CType(100, Act.Framework.Notes.SystemNoteType))
+    Dim MyNoteType As New Act.Framework.Notes.NoteType(Act.Framework.Notes.SystemNoteType.Normal)
     Dim MyNote As Act.Framework.Notes.Note = ACTFM.Notes.CreateNote(MyNoteType, NoteText, NoteDateTime, False, Contacts)
 
     MyNote.CreateUserID = RecordManagerID
@@ -424,7 +410,7 @@ ErrorHandler:
   ''' </summary>
   Public Function ACTCreateNote(ByVal Contacts As Act.Framework.Contacts.ContactList, ByVal Groups As Act.Framework.Groups.GroupList, ByVal Companies As Act.Framework.Companies.CompanyList, ByVal NoteDateTime As DateTime, ByVal NoteText As String, ByVal RecordManagerID As Guid) As Boolean
     On Error GoTo ErrorHandler
-    Dim MyNoteType As New Act.Framework.Notes.NoteType(CType(100, Act.Framework.Notes.SystemNoteType))
+    Dim MyNoteType As New Act.Framework.Notes.NoteType(Act.Framework.Notes.SystemNoteType.Normal)
     Dim MyNote As Act.Framework.Notes.Note = ACTFM.Notes.CreateNote(MyNoteType, NoteText, NoteDateTime, False, Contacts)
 
     MyNote.CreateUserID = RecordManagerID
@@ -448,20 +434,18 @@ ErrorHandler:
     On Error GoTo ErrorHandler
     Dim MyNote As Act.Framework.Notes.Note
     Dim MyAttachment As Act.Framework.SupplementalFiles.Attachment
-    Dim MyContactManager As Act.Framework.Contacts.ContactManager
     Dim AttachNoteType, PlainNoteType As Act.Framework.Notes.NoteType
 
     If AttachmentFilePath <> "" And AttachmentFileDisplayName <> "" Then
-      MyAttachment = ACTFM.SupplementalFileManager.CreateAttachment(CType(0, Act.Framework.SupplementalFiles.AttachmentMate), AttachmentFilePath, AttachmentFileDisplayName, False)
-      AttachNoteType = New Act.Framework.Notes.NoteType(CType(100, Act.Framework.Notes.SystemNoteType))
-      MyContactManager = ACTFM.Contacts
+      MyAttachment = ACTFM.SupplementalFileManager.CreateAttachment(Act.Framework.SupplementalFiles.AttachmentMate.Note, AttachmentFilePath, AttachmentFileDisplayName, False)
+      AttachNoteType = New Act.Framework.Notes.NoteType(Act.Framework.Notes.SystemNoteType.Normal)
       ' The note is created with the opportunity's contacts. It is then linked to the opportunity
       ' and its contact list is set to Nothing before saving.
       MyNote = ACTFM.Notes.CreateNote(AttachNoteType, NoteText, NoteDateTime, PrivateNote, Opportunity.GetContacts(Nothing), MyAttachment)
       MyNote.OpportunityList = ACTFM.Opportunities.GetOpportunityAsOpportunityList(Opportunity)
       MyNote.ContactList = Nothing
     Else
-      PlainNoteType = New Act.Framework.Notes.NoteType(CType(100, Act.Framework.Notes.SystemNoteType))
+      PlainNoteType = New Act.Framework.Notes.NoteType(Act.Framework.Notes.SystemNoteType.Normal)
       MyNote = ACTFM.Notes.CreateNote(PlainNoteType, NoteText, NoteDateTime, PrivateNote, Opportunity.GetContacts(Nothing))
       MyNote.OpportunityList = ACTFM.Opportunities.GetOpportunityAsOpportunityList(Opportunity)
       MyNote.ContactList = Nothing
@@ -517,9 +501,6 @@ ErrorHandler:
   ''' </summary>
   Public Function ACTCreateHistoryReturnID(ByVal Contacts As Act.Framework.Contacts.ContactList, ByVal HistoryType As Act.Framework.Histories.HistoryType, ByVal Regarding As String, ByVal StartDateTime As DateTime, ByVal EndDateTime As DateTime, ByVal Details As String, Optional ByVal ComList As Act.Framework.Companies.CompanyList = Nothing, Optional ByVal GList As Act.Framework.Groups.GroupList = Nothing) As Guid
     Dim MyHistory As Act.Framework.Histories.History
-    ' Never assigned, so it holds Guid.Empty. Callers detect failure by comparing the result with
-    ' Guid.Empty.
-    Dim NoID As Guid
 
     Try
       MyHistory = ACTFM.Histories.CreateHistory(Contacts, Guid.Empty, HistoryType, False, StartDateTime, EndDateTime, Regarding, Details, Nothing)
@@ -532,7 +513,8 @@ ErrorHandler:
       MyHistory.Update()
       Return MyHistory.ID
     Catch ex As Exception
-      Return NoID
+      ' Callers detect failure by comparing the result with Guid.Empty.
+      Return Guid.Empty
     End Try
   End Function
 
