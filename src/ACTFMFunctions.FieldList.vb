@@ -8,13 +8,6 @@ Imports Microsoft.Office.Interop
 
 Imports ACT = Act.Framework
 Imports ACTCL = Act.Framework.Lookups
-Imports ACTCO = Act.Framework.Companies
-Imports ACTCON = Act.Framework.Contacts
-Imports ACTACT = Act.Framework.Activities
-Imports ACTNT = Act.Framework.Notes
-Imports ACTHIS = Act.Framework.Histories
-Imports ACTOPP = Act.Framework.Opportunities
-Imports ACTGRP = Act.Framework.Groups
 
 Imports ActivityPrint.General
 #End If
@@ -52,17 +45,11 @@ Partial Public Module ACTFMFunctions
             Case "CONTACT"
                 ColumnInfoList = ACTFM.Contacts.GetContactFieldDescriptors
 
-                itmObject = CType(itmObject, ACTCON.ContactFieldDescriptor)
-
             Case "GROUP"
                 ColumnInfoList = ACTFM.Groups.GetGroupFieldDescriptors
 
-                itmObject = CType(itmObject, ACTGRP.GroupFieldDescriptor)
-
             Case "COMPANY"
                 ColumnInfoList = ACTFM.Companies.GetCompanyFieldDescriptors
-
-                itmObject = CType(itmObject, ACTCO.CompanyFieldDescriptor)
 
             Case "OPPORTUNITY"
 
@@ -85,8 +72,6 @@ Partial Public Module ACTFMFunctions
                         ColumnInfoList = CObj(ACTFM.Opportunities).GetOpportunityFieldDescriptors
                     End If
 
-                    itmObject = CType(itmObject, ACTOPP.OpportunityFieldDescriptor)
-
                 Catch ex As Exception
 
                 End Try
@@ -95,27 +80,17 @@ Partial Public Module ACTFMFunctions
             Case "ACTIVITY"
                 ColumnInfoList = ACTFM.Activities.GetFieldDescriptors
 
-                itmObject = CType(itmObject, ACTACT.ActivityFieldDescriptor)
-
             Case "HISTORY"
                 ColumnInfoList = ACTFM.Histories.GetFieldDescriptors
-
-                itmObject = CType(itmObject, ACTHIS.HistoryFieldDescriptor)
 
             Case "NOTE"
                 ColumnInfoList = ACTFM.Notes.GetFieldDescriptors
 
-                itmObject = CType(itmObject, ACTNT.NoteFieldDescriptor)
-
             Case "PRODUCT"
                 ColumnInfoList = ACTFM.Products.GetFieldDescriptors
 
-                itmObject = CType(itmObject, ACTOPP.ProductFieldDescriptor)
-
             Case "SECONDARY CONTACT"
                 ColumnInfoList = ACTFM.Contacts.GetSecondaryContactFieldDescriptors
-
-                itmObject = CType(itmObject, ACTCON.ContactFieldDescriptor)
 
         End Select
 

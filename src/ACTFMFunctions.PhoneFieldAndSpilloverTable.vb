@@ -271,7 +271,7 @@ Partial Public Module ACTFMFunctions
                     strCommand = "INSERT INTO CTL_SYNCTABLE (TABLEID) VALUES(@TABLEID)"
                     cmd = New SqlCommand(strCommand, oConn)
                     cmd.Parameters.Add(New SqlParameter("@TABLEID", guidNewTableUID))
-                    rowCount = CInt(cmd.ExecuteNonQuery)
+                    rowCount = cmd.ExecuteNonQuery
                     cmd.Dispose()
                     strCommand = ""
                 End If

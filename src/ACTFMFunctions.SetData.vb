@@ -20,7 +20,7 @@ Partial Public Module ACTFMFunctions
         Try
             ErrorLocation = "Getting the Object Type"
             Dim CurrentFieldName As String = FieldName
-            Dim ObjectType As String = UCase(ACTObject.GetType().Name.ToString())
+            Dim ObjectType As String = UCase(ACTObject.GetType().Name)
             Dim f = ACTGetDBFieldObject(CurrentFieldName, ObjectType, True, False)
 
             ' Zip and Zip Code are tried as alternates, so either spelling finds the descriptor
@@ -36,7 +36,7 @@ Partial Public Module ACTFMFunctions
             End If
 
             ' An empty or whitespace field name leaves the record untouched.
-            If FieldName.Trim.ToString = "" Then
+            If FieldName.Trim = "" Then
                 Exit Sub
             End If
 
@@ -67,10 +67,10 @@ Partial Public Module ACTFMFunctions
                 Exit Sub
             End If
 
-            ' The current FullName is split into a title before the first name (CT), a middle
-            ' part, and a suffix after the last name (HoldData). It is then rebuilt with the new
-            ' first name. With "Dr. John Q Smith Jr", FN "John" and LN "Smith": CT = "Dr.", MN =
-            ' "Q", HoldData = "Jr", and the new first name "Jack" gives "Dr. Jack Q Smith Jr".
+            ' The current FullName is split into a title before the first name (Title), a middle
+            ' part, and a suffix after the last name (Suffix). It is then rebuilt with the new
+            ' first name. With "Dr. John Q Smith Jr", FN "John" and LN "Smith": Title = "Dr.", MN =
+            ' "Q", Suffix = "Jr", and the new first name "Jack" gives "Dr. Jack Q Smith Jr".
             If UCase(FieldName) = "FIRST NAME" Then
                 Dim curContact As Act.Framework.Contacts.Contact = ACTObject
 
@@ -78,32 +78,32 @@ Partial Public Module ACTFMFunctions
                 Dim LN As String = GStr(ACTObject.LastName)
                 Dim MN As String = ""
                 Dim FullName As String = GStr(ACTObject.FullName)
-                Dim CT As String = ""
-                Dim HoldData As String = ""
+                Dim Title As String = ""
+                Dim Suffix As String = ""
 
-                Dim x As Integer
+                Dim FirstNameEnd As Integer
 
                 If FN.Length > 0 Then
                     Try
                         ' InStr ignores case here, but the Replace calls below match case exactly.
-                        x = InStr(FullName, FN, CompareMethod.Text) + Len(FN)
+                        FirstNameEnd = InStr(FullName, FN, CompareMethod.Text) + Len(FN)
                         Try
-                            CT = Mid(FullName, 1, x).Trim.Replace(FN, "").Trim
+                            Title = Mid(FullName, 1, FirstNameEnd).Trim.Replace(FN, "").Trim
                         Catch ex As Exception
                         End Try
 
-                        FullName = Mid(FullName, x + 1, Len(FullName))
+                        FullName = Mid(FullName, FirstNameEnd + 1, Len(FullName))
                     Catch ex As Exception
                     End Try
-                    ' Only when the split above failed (x is still 0), so a first name that also
-                    ' occurs inside the last or middle name is left there.
-                    If x = 0 Then FullName = FullName.Replace(FN, "")
+                    ' Only when the split above failed (FirstNameEnd is still 0), so a first name
+                    ' that also occurs inside the last or middle name is left there.
+                    If FirstNameEnd = 0 Then FullName = FullName.Replace(FN, "")
                 End If
 
                 If LN.Length > 0 Then
                     Try
                         ' The suffix is the rest of the name from one character past the last name.
-                        HoldData = Mid(FullName, InStr(FullName, LN, CompareMethod.Text) + Len(LN) + 1).Trim
+                        Suffix = Mid(FullName, InStr(FullName, LN, CompareMethod.Text) + Len(LN) + 1).Trim
                         FullName = Mid(FullName, 1, InStr(FullName, LN, CompareMethod.Text) - 1)
                     Catch ex As Exception
                     End Try
@@ -135,7 +135,7 @@ Partial Public Module ACTFMFunctions
 
 
                 Try
-                    Dim CombinedData As String = CT.Trim & " " & GStr(Data).Trim & " " & MN.Trim & " " & LN.Trim & " " & HoldData.Trim
+                    Dim CombinedData As String = Title.Trim & " " & GStr(Data).Trim & " " & MN.Trim & " " & LN.Trim & " " & Suffix.Trim
                     ' Empty parts leave runs of spaces. Each pass halves a run, so four passes
                     ' reduce up to 16 spaces to one.
                     CombinedData = CombinedData.Trim.Replace("  ", " ").Replace("  ", " ").Replace("  ", " ").Replace("  ", " ")
@@ -162,30 +162,30 @@ Partial Public Module ACTFMFunctions
                 Dim LN As String = GStr(ACTObject.LastName).Trim
                 Dim MN As String = ""
                 Dim FullName As String = GStr(ACTObject.FullName).Trim
-                Dim CT As String = ""
-                Dim HoldData As String = ""
+                Dim Title As String = ""
+                Dim Suffix As String = ""
 
-                Dim x As Integer
+                Dim FirstNameEnd As Integer
 
                 If FN.Length > 0 Then
                     Try
-                        x = InStr(FullName, FN, CompareMethod.Text) + Len(FN)
+                        FirstNameEnd = InStr(FullName, FN, CompareMethod.Text) + Len(FN)
                         Try
-                            CT = Mid(FullName, 1, x).Trim.Replace(FN, "").Trim
+                            Title = Mid(FullName, 1, FirstNameEnd).Trim.Replace(FN, "").Trim
                         Catch ex As Exception
                         End Try
 
-                        FullName = Mid(FullName, x + 1, Len(FullName))
+                        FullName = Mid(FullName, FirstNameEnd + 1, Len(FullName))
                     Catch ex As Exception
                     End Try
-                    ' Only when the split above failed (x is still 0), so a first name that also
-                    ' occurs inside the last or middle name is left there.
-                    If x = 0 Then FullName = FullName.Replace(FN, "")
+                    ' Only when the split above failed (FirstNameEnd is still 0), so a first name
+                    ' that also occurs inside the last or middle name is left there.
+                    If FirstNameEnd = 0 Then FullName = FullName.Replace(FN, "")
                 End If
 
                 If LN.Length > 0 Then
                     Try
-                        HoldData = Mid(FullName, InStr(FullName, LN, CompareMethod.Text) + Len(LN) + 1).Trim
+                        Suffix = Mid(FullName, InStr(FullName, LN, CompareMethod.Text) + Len(LN) + 1).Trim
                         FullName = Mid(FullName, 1, InStr(FullName, LN, CompareMethod.Text) - 1)
                     Catch ex As Exception
                     End Try
@@ -215,7 +215,7 @@ Partial Public Module ACTFMFunctions
                 MN = MN.Trim
 
                 Try
-                    Dim CombinedData As String = CT.Trim & " " & FN.Trim & " " & MN.Trim & " " & GStr(Data).Trim & " " & HoldData.Trim
+                    Dim CombinedData As String = Title.Trim & " " & FN.Trim & " " & MN.Trim & " " & GStr(Data).Trim & " " & Suffix.Trim
                     CombinedData = CombinedData.Trim.Replace("  ", " ").Replace("  ", " ").Replace("  ", " ").Replace("  ", " ")
 
                     curContact.FullName = CombinedData
@@ -236,30 +236,30 @@ Partial Public Module ACTFMFunctions
                 Dim LN As String = GStr(ACTObject.LastName).Trim
                 Dim MN As String = ""
                 Dim FullName As String = GStr(ACTObject.FullName).Trim
-                Dim CT As String = ""
-                Dim HoldData As String = ""
+                Dim Title As String = ""
+                Dim Suffix As String = ""
 
-                Dim x As Integer
+                Dim FirstNameEnd As Integer
 
                 If FN.Length > 0 Then
                     Try
-                        x = InStr(FullName, FN, CompareMethod.Text) + Len(FN)
+                        FirstNameEnd = InStr(FullName, FN, CompareMethod.Text) + Len(FN)
                         Try
-                            CT = Mid(FullName, 1, x).Trim.Replace(FN, "").Trim
+                            Title = Mid(FullName, 1, FirstNameEnd).Trim.Replace(FN, "").Trim
                         Catch ex As Exception
                         End Try
 
-                        FullName = Mid(FullName, x + 1, Len(FullName))
+                        FullName = Mid(FullName, FirstNameEnd + 1, Len(FullName))
                     Catch ex As Exception
                     End Try
-                    ' Only when the split above failed (x is still 0), so a first name that also
-                    ' occurs inside the last or middle name is left there.
-                    If x = 0 Then FullName = FullName.Replace(FN, "")
+                    ' Only when the split above failed (FirstNameEnd is still 0), so a first name
+                    ' that also occurs inside the last or middle name is left there.
+                    If FirstNameEnd = 0 Then FullName = FullName.Replace(FN, "")
                 End If
 
                 If LN.Length > 0 Then
                     Try
-                        HoldData = Mid(FullName, InStr(FullName, LN, CompareMethod.Text) + Len(LN) + 1).Trim
+                        Suffix = Mid(FullName, InStr(FullName, LN, CompareMethod.Text) + Len(LN) + 1).Trim
                         FullName = Mid(FullName, 1, InStr(FullName, LN, CompareMethod.Text) - 1)
                     Catch ex As Exception
                     End Try
@@ -270,7 +270,7 @@ Partial Public Module ACTFMFunctions
                 MN = GStr(Data).Trim
 
                 Try
-                    Dim CombinedData As String = CT.Trim & " " & FN.Trim & " " & MN.Trim & " " & LN.Trim & " " & HoldData.Trim
+                    Dim CombinedData As String = Title.Trim & " " & FN.Trim & " " & MN.Trim & " " & LN.Trim & " " & Suffix.Trim
                     CombinedData = CombinedData.Trim.Replace("  ", " ").Replace("  ", " ").Replace("  ", " ").Replace("  ", " ")
 
                     curContact.FullName = CombinedData
@@ -314,8 +314,8 @@ Partial Public Module ACTFMFunctions
             ' A descriptor displayed as Record Creator, returned for some other name, is treated
             ' as a bad match, and the user chooses whether to write to it anyway.
             If f IsNot Nothing AndAlso f.DisplayName.ToString = "Record Creator" And UCase(CurrentFieldName) <> "RECORD CREATOR" Then
-                Dim message As Integer = MsgBox(CurrentFieldName & " appears to be an invalid field name.  Do you want to continue?", MsgBoxStyle.YesNo)
-                If message = vbNo Then
+                Dim Answer As Integer = MsgBox(CurrentFieldName & " appears to be an invalid field name.  Do you want to continue?", MsgBoxStyle.YesNo)
+                If Answer = vbNo Then
                     Exit Sub
                 End If
             End If
@@ -333,12 +333,12 @@ Partial Public Module ACTFMFunctions
 
                     SetDataWithField(ACTObject, cf, Data)
                 Case "COMPANY"
-                    Dim [of] As Act.Framework.Companies.CompanyFieldDescriptor = f
-                    If [of] Is Nothing Then
-                        [of] = ACTGetDBFieldObject(CurrentFieldName, ObjectType, True, True)
+                    Dim cf As Act.Framework.Companies.CompanyFieldDescriptor = f
+                    If cf Is Nothing Then
+                        cf = ACTGetDBFieldObject(CurrentFieldName, ObjectType, True, True)
                     End If
 
-                    SetDataWithField(ACTObject, [of], Data)
+                    SetDataWithField(ACTObject, cf, Data)
                 Case "GROUP"
                     Dim cf As Act.Framework.Groups.GroupFieldDescriptor = f
                     If cf Is Nothing Then
@@ -361,12 +361,12 @@ Partial Public Module ACTFMFunctions
 
                     SetDataWithField(ACTObject, cf, Data)
                 Case "OPPORTUNITY"
-                    Dim [of] As Act.Framework.Opportunities.OpportunityFieldDescriptor = f
-                    If [of] Is Nothing Then
-                        [of] = ACTGetDBFieldObject(CurrentFieldName, ObjectType, True, True)
+                    Dim cf As Act.Framework.Opportunities.OpportunityFieldDescriptor = f
+                    If cf Is Nothing Then
+                        cf = ACTGetDBFieldObject(CurrentFieldName, ObjectType, True, True)
                     End If
 
-                    SetDataWithField(ACTObject, [of], Data)
+                    SetDataWithField(ACTObject, cf, Data)
                 Case "PRODUCT"
                     Dim po As Act.Framework.Opportunities.ProductFieldDescriptor = f
                     If po Is Nothing Then

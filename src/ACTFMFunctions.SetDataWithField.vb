@@ -8,24 +8,24 @@ Partial Public Module ACTFMFunctions
     ''' </summary>
     Public Sub SetDataWithField(ByVal ACTObject As Object, ByVal Field As Object, ByRef NewData As Object)
         If Field Is Nothing Then Exit Sub
-        Dim SubName As String = ""
+        Dim ErrorLocation As String = ""
         Dim Data As Object = NewData
         Try
-            ' SubName records the current step so the outer handler can report where the failure
-            ' happened.
-            SubName = "Checking if Data is nothing"
+            ' ErrorLocation records the current step so the outer handler can report where the
+            ' failure happened.
+            ErrorLocation = "Checking if Data is nothing"
             ' Nothing is treated as an empty string, so it takes the clearing path.
             If Data Is Nothing Then Data = ""
-            SubName = "Checking if Data is a string"
+            ErrorLocation = "Checking if Data is a string"
             If TypeOf Data Is String Then
-                SubName = "Checking if Data is basically nothing"
+                ErrorLocation = "Checking if Data is basically nothing"
                 ' Only a single space or an empty string counts as blank. Longer whitespace is
                 ' converted and written like any other value.
                 If Data = " " Or Data = "" Then
-                    SubName = "Select Case Field.ACTFieldType"
+                    ErrorLocation = "Select Case Field.ACTFieldType"
                     Select Case Field.ACTFieldType
                         Case Act.Framework.Database.FieldDataType.Address
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             ' For Address, Date, DateTime and Time, three writes run in order and
                             ' Nothing, the last one, is what stays. Field types not listed in this
                             ' Select get no write at all.
@@ -33,65 +33,65 @@ Partial Public Module ACTFMFunctions
                             Field.SetValue(ACTObject, "")
                             Field.SetValue(ACTObject, Nothing)
                         Case Act.Framework.Database.FieldDataType.AnnualEvent
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, Nothing)
                         Case Act.Framework.Database.FieldDataType.Character
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, "")
                         Case Act.Framework.Database.FieldDataType.Currency
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, Nothing)
                         Case Act.Framework.Database.FieldDataType.Date
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, " ")
                             Field.SetValue(ACTObject, "")
                             Field.SetValue(ACTObject, Nothing)
                         Case Act.Framework.Database.FieldDataType.DateTime
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, " ")
                             Field.SetValue(ACTObject, "")
                             Field.SetValue(ACTObject, Nothing)
                         Case Act.Framework.Database.FieldDataType.Decimal
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, Nothing)
                         Case Act.Framework.Database.FieldDataType.Email
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, "")
                         Case Act.Framework.Database.FieldDataType.InitialCaps
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, "")
                         Case Act.Framework.Database.FieldDataType.Lowercase
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, "")
                         Case Act.Framework.Database.FieldDataType.Memo
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, "")
                         Case Act.Framework.Database.FieldDataType.Number
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, Nothing)
                         Case Act.Framework.Database.FieldDataType.Phone
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, "")
                         Case Act.Framework.Database.FieldDataType.Picture
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, Nothing)
                         Case Act.Framework.Database.FieldDataType.Time
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, " ")
                             Field.SetValue(ACTObject, "")
                             Field.SetValue(ACTObject, Nothing)
                         Case Act.Framework.Database.FieldDataType.Uppercase
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, "")
                         Case Act.Framework.Database.FieldDataType.URL
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             Field.SetValue(ACTObject, "")
                         Case Act.Framework.Database.FieldDataType.YesNo
-                            SubName = "Setting field value"
+                            ErrorLocation = "Setting field value"
                             ' YesNo fields are cleared to False rather than Nothing.
                             Field.SetValue(ACTObject, False)
                     End Select
-                    SubName = "Calling ACTObject.Update"
+                    ErrorLocation = "Calling ACTObject.Update"
                     Try
                     Catch ex As Exception
 
@@ -151,15 +151,15 @@ Partial Public Module ACTFMFunctions
                     ' and retries with the value cut to the field's length.
                     If Not IsInStr(ex.Message, "read-only field") Then
                         Try
-                            Dim tmpEntityType As EntityType
+                            Dim ObjectEntityType As EntityType
                             If IsInStr(ACTObject.GetType.ToString, "Company") Then
-                                tmpEntityType = EntityType.Company
+                                ObjectEntityType = EntityType.Company
                             ElseIf IsInStr(ACTObject.GetType.ToString, "Contact") Then
-                                tmpEntityType = EntityType.Contact
+                                ObjectEntityType = EntityType.Contact
                             ElseIf IsInStr(ACTObject.GetType.ToString, "Group") Then
-                                tmpEntityType = EntityType.Group
+                                ObjectEntityType = EntityType.Group
                             ElseIf IsInStr(ACTObject.GetType.ToString, "Opportunity") Then
-                                tmpEntityType = EntityType.Opportunity
+                                ObjectEntityType = EntityType.Opportunity
                             End If
                             Dim ACTField As New ACTField(Field.DisplayName.ToString, ACTObject.GetType.Name.ToString)
                             ' Length comes from the looked-up field definition only when
@@ -179,22 +179,22 @@ Partial Public Module ACTFMFunctions
                         End Try
                     Else
                         Try
-                            Dim tmpEntityType As EntityType
+                            Dim ObjectEntityType As EntityType
                             ' This match is on the exact type name, unlike the substring checks in
                             ' the other branch.
                             Select Case UCase(ACTObject.GetType.Name.ToString)
                                 Case "CONTACT"
-                                    tmpEntityType = EntityType.Contact
+                                    ObjectEntityType = EntityType.Contact
                                 Case "COMPANY"
-                                    tmpEntityType = EntityType.Company
+                                    ObjectEntityType = EntityType.Company
                                 Case "GROUP"
-                                    tmpEntityType = EntityType.Group
+                                    ObjectEntityType = EntityType.Group
                                 Case "OPPORTUNITY"
-                                    tmpEntityType = EntityType.Opportunity
+                                    ObjectEntityType = EntityType.Opportunity
                             End Select
                             ' The field stays writable after this, because nothing here sets it
                             ' back to read-only.
-                            SetIsReadOnly(Field.DisplayName.ToString, tmpEntityType, False)
+                            SetIsReadOnly(Field.DisplayName.ToString, ObjectEntityType, False)
                             Field.SetValue(ACTObject, Data)
                         Catch ex2 As Exception
                             If Environment.UserInteractive Then MsgBox("Error setting field """ & Field.Displayname.ToString & """ to writable and setting its value to """ & Data & """." & vbCrLf & ex.Message & vbCrLf & vbCrLf & ex.StackTrace)
@@ -215,7 +215,7 @@ Partial Public Module ACTFMFunctions
         Catch ex As Exception
             ' Errors whose text contains "does not allow" are dropped without a message.
             If Not IsInStr(ex.Message, "does not allow") Then
-                If Environment.UserInteractive Then MsgBox("Error setting field value while " & SubName & "." & vbCrLf & ex.Message)
+                If Environment.UserInteractive Then MsgBox("Error setting field value while " & ErrorLocation & "." & vbCrLf & ex.Message)
             End If
         End Try
     End Sub
