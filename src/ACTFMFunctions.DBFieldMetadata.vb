@@ -71,23 +71,18 @@ Partial Public Module ACTFMFunctions
                         Fields = ACTFM.Lookups.GetColumnsByEntity(Entity)
                     End If
                 Next
-
-                oField = DirectCast(oField, Act.Framework.Lookups.CriteriaColumn)
             Else
                 ' There is no Case Else. An unrecognised FieldType leaves Fields as Nothing,
                 ' and the loop below then throws into the Catch, so the result is Nothing.
                 Select Case UCase(FieldType)
                     Case "CONTACT"
                         Fields = ACTFM.Contacts.GetContactFieldDescriptors
-                        oField = DirectCast(oField, Act.Framework.Contacts.ContactFieldDescriptor)
 
                     Case "GROUP"
                         Fields = ACTFM.Groups.GetGroupFieldDescriptors
-                        oField = DirectCast(oField, Act.Framework.Groups.GroupFieldDescriptor)
 
                     Case "COMPANY"
                         Fields = ACTFM.Companies.GetCompanyFieldDescriptors
-                        oField = DirectCast(oField, Act.Framework.Companies.CompanyFieldDescriptor)
 
                     Case "OPPORTUNITY"
                         Try
@@ -96,31 +91,24 @@ Partial Public Module ACTFMFunctions
                             ' member, the call throws and the Catch tries GetFieldDescriptors
                             ' instead.
                             Fields = CObj(ACTFM.Opportunities).GetOpportunityFieldDescriptors
-                            oField = DirectCast(oField, Act.Framework.Opportunities.OpportunityFieldDescriptor)
                         Catch ex As Exception
                             Fields = CObj(ACTFM.Opportunities).GetFieldDescriptors
-                            oField = DirectCast(oField, Act.Framework.Opportunities.OpportunityFieldDescriptor)
                         End Try
 
                     Case "NOTE"
                         Fields = ACTFM.Notes.GetFieldDescriptors
-                        oField = DirectCast(oField, Act.Framework.Notes.NoteFieldDescriptor)
 
                     Case "ACTIVITY"
                         Fields = ACTFM.Activities.GetFieldDescriptors
-                        oField = DirectCast(oField, Act.Framework.Activities.ActivityFieldDescriptor)
 
                     Case "HISTORY"
                         Fields = ACTFM.Histories.GetFieldDescriptors
-                        oField = DirectCast(oField, Act.Framework.Histories.HistoryFieldDescriptor)
 
                     Case "PRODUCT"
                         Fields = ACTFM.Products.GetFieldDescriptors
-                        oField = DirectCast(oField, Act.Framework.Opportunities.ProductFieldDescriptor)
 
                     Case "SECONDARYCONTACT"
                         Fields = ACTFM.Contacts.GetSecondaryContactFieldDescriptors
-                        oField = DirectCast(oField, Act.Framework.Contacts.ContactFieldDescriptor)
                 End Select
             End If
 
@@ -336,7 +324,6 @@ Partial Public Module ACTFMFunctions
         If oFieldDescriptor Is Nothing Then
             Select Case UCase(FieldType)
                 Case "CONTACT"
-                    oFieldDescriptor = DirectCast(oFieldDescriptor, ContactFieldDescriptor)
                     ColFieldDesc = ACTFM.Contacts.GetContactFieldDescriptors
                     'for older acts where all the contact field descriptors are not returned
                     Dim ColFieldDesc2() As ContactFieldDescriptor = ACTFM.Contacts.GetSecondaryContactFieldDescriptors
@@ -356,35 +343,27 @@ Partial Public Module ACTFMFunctions
                     ColFieldDesc = CombinedColFieldDesc
 
                 Case "GROUP"
-                    oFieldDescriptor = DirectCast(oFieldDescriptor, GroupFieldDescriptor)
                     ColFieldDesc = ACTFM.Groups.GetGroupFieldDescriptors
 
                 Case "COMPANY"
-                    oFieldDescriptor = DirectCast(oFieldDescriptor, CompanyFieldDescriptor)
                     ColFieldDesc = ACTFM.Companies.GetCompanyFieldDescriptors
 
                 Case "OPPORTUNITY"
-                    oFieldDescriptor = DirectCast(oFieldDescriptor, OpportunityFieldDescriptor)
                     ColFieldDesc = ACTFM.Opportunities.GetFieldDescriptors
 
                 Case "ACTIVITY"
-                    oFieldDescriptor = DirectCast(oFieldDescriptor, ActivityFieldDescriptor)
                     ColFieldDesc = ACTFM.Activities.GetFieldDescriptors
 
                 Case "NOTE"
-                    oFieldDescriptor = DirectCast(oFieldDescriptor, NoteFieldDescriptor)
                     ColFieldDesc = ACTFM.Notes.GetFieldDescriptors
 
                 Case "HISTORY"
-                    oFieldDescriptor = DirectCast(oFieldDescriptor, HistoryFieldDescriptor)
                     ColFieldDesc = ACTFM.Histories.GetFieldDescriptors
 
                 Case "SECONDARYCONTACT"
-                    oFieldDescriptor = DirectCast(oFieldDescriptor, ContactFieldDescriptor)
                     ColFieldDesc = ACTFM.Contacts.GetSecondaryContactFieldDescriptors
 
                 Case "PRODUCT"
-                    oFieldDescriptor = DirectCast(oFieldDescriptor, ProductFieldDescriptor)
                     ColFieldDesc = ACTFM.Products.GetFieldDescriptors
 
             End Select
@@ -454,9 +433,9 @@ Partial Public Module ACTFMFunctions
     ''' field has that name.
     ''' </summary>
     Public Function ACTGetFieldLength(ByVal FieldName As String, ByVal TheEntityType As EntityType) As Integer
-        Dim EntityType As RecordType = GetACTEntityType(TheEntityType)
+        Dim ACTRecordType As RecordType = GetACTEntityType(TheEntityType)
         Dim fd As Act.Framework.Database.FieldDescriptor = Nothing
-        Dim fdc As FieldDescriptorCollection = ACTFM.Fields.GetFields(EntityType)
+        Dim fdc As FieldDescriptorCollection = ACTFM.Fields.GetFields(ACTRecordType)
         For i = 0 To fdc.Count - 1
             ' Names are compared ignoring case, and the first match in the collection is used.
             Dim fdName As String = fdc.Item(i).Name.ToUpper
@@ -468,8 +447,7 @@ Partial Public Module ACTFMFunctions
         If fd Is Nothing Then Return 0
         ' GetSize is halved and CInt rounds half to even. A size of 100 gives 50, 101 gives
         ' 50, and 103 gives 52.
-        Dim nFieldLen As Integer = CInt(fd.GetSize / 2)
-        Return nFieldLen
+        Return CInt(fd.GetSize / 2)
     End Function
 
     ''' <summary>
@@ -480,37 +458,37 @@ Partial Public Module ACTFMFunctions
     Public Function GetTypeForField(ByVal Field As Object) As System.Type
         Dim TheType As System.Type
         Select Case Field.ACTFieldType
-            Case CType(13, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.Time
                 TheType = GetType(Date)
-            Case CType(1, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.Character
                 TheType = GetType(String)
-            Case CType(8, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.Currency
                 TheType = GetType(Decimal)
-            Case CType(10, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.DateTime
                 TheType = GetType(System.DateTime)
-            Case CType(12, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.AnnualEvent
                 TheType = GetType(Date)
-            Case CType(9, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.Decimal
                 TheType = GetType(System.Decimal)
-            Case CType(16, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.Address
                 TheType = GetType(System.String)
-            Case CType(2, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.InitialCaps
                 TheType = GetType(String)
-            Case CType(3, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.Lowercase
                 TheType = GetType(String)
-            Case CType(5, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.Email
                 TheType = GetType(String)
-            Case CType(7, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.Number
                 TheType = GetType(Integer)
-            Case CType(17, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.URL
                 TheType = GetType(String)
-            Case CType(11, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.Date
                 TheType = GetType(Date)
-            Case CType(4, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.Uppercase
                 TheType = GetType(String)
-            Case CType(6, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.Phone
                 TheType = GetType(String)
-            Case CType(0, Act.Framework.Database.FieldDataType)
+            Case Act.Framework.Database.FieldDataType.YesNo
                 TheType = GetType(System.Boolean)
 
             Case Else

@@ -8,12 +8,9 @@ Partial Public Module ACTFMFunctions
     ''' Determine a field type for a given System.Type
     '''</summary>
     Public Function GetFieldTypeForType(ByVal TheType As System.Type) As FieldType
-        Dim tmpTypeName As String
-
         ' Type.Name is the short name without namespace, for example "Int32" for Integer. VB's
         ' Date is System.DateTime, so its Name is "DateTime".
-        tmpTypeName = TheType.Name.ToString
-        Select Case tmpTypeName
+        Select Case TheType.Name
             Case "System.String", "String"
                 Return FieldType.Character
             Case "System.Integer", "Integer", "System.Int16", "System.Int32", "System.Int64", "Int16", "Int32", "Int64"
@@ -68,11 +65,11 @@ Partial Public Module ACTFMFunctions
         Dim dteTest As Date
         Try
             Try
-                ' Field is late bound, so ACTFieldType is resolved at run time. For codes other
-                ' than 0, 10, 12 and 13, empty input (Nothing, DBNull or "") returns Nothing.
-                ' Codes 10, 12 and 13 need a value convertible to Date, else Nothing. Code 0 turns
-                ' empty input into False.
-                If (Field.ACTFieldType <> 0 And Field.ACTFieldType <> 10 And Field.ACTFieldType <> 12 And Field.ACTFieldType <> 13) Then
+                ' Field is late bound, so ACTFieldType is resolved at run time. For types other
+                ' than YesNo, DateTime, AnnualEvent and Time, empty input (Nothing, DBNull or "")
+                ' returns Nothing. DateTime, AnnualEvent and Time need a value convertible to Date,
+                ' else Nothing. YesNo turns empty input into False.
+                If (Field.ACTFieldType <> Database.FieldDataType.YesNo And Field.ACTFieldType <> Database.FieldDataType.DateTime And Field.ACTFieldType <> Database.FieldDataType.AnnualEvent And Field.ACTFieldType <> Database.FieldDataType.Time) Then
                     If Data Is Nothing Then Return Nothing
                     If TypeOf (Data) Is DBNull Then Return Nothing
                     ' And evaluates both sides, so the comparison runs even when Data is not a
@@ -80,7 +77,7 @@ Partial Public Module ACTFMFunctions
                     ' checks are skipped, and conversion continues.
                     If (TypeOf (Data) Is String And Data = "") Then Return Nothing
                     If (TypeOf (Data) Is String And Data = String.Empty) Then Return Nothing
-                ElseIf (Field.ACTFieldType = 10 Or Field.ACTFieldType = 12 Or Field.ACTFieldType = 13) Then
+                ElseIf (Field.ACTFieldType = Database.FieldDataType.DateTime Or Field.ACTFieldType = Database.FieldDataType.AnnualEvent Or Field.ACTFieldType = Database.FieldDataType.Time) Then
                     Try
                         dteTest = Data
                     Catch ex As Exception
@@ -201,9 +198,9 @@ Partial Public Module ACTFMFunctions
 
         ' Dispatch is on the upper-cased short type name. Any other type name leaves the object
         ' unchanged.
-        Dim TheType As String = UCase(ACTObject.GetType().Name.ToString)
+        Dim ObjectType As String = UCase(ACTObject.GetType().Name)
 
-        Select Case TheType
+        Select Case ObjectType
 
             Case "CONTACT"
 
@@ -307,13 +304,7 @@ Partial Public Module ACTFMFunctions
     '''<param name="FieldName">Name of the field to get from the object</param>
     '''<param name="Silent">Send error messages to a message box or not</param>
     Public Function GetData(ByVal ACTObject As Object, ByVal FieldName As String, Optional ByVal Silent As Boolean = False, Optional ByVal SkipID As Boolean = False, Optional ByVal ReturnString As Boolean = True) As Object
-        Dim ThisContact As Act.Framework.Contacts.Contact
-        Dim ThisCompany As Act.Framework.Companies.Company
-        Dim ThisGroup As Act.Framework.Groups.Group
-        Dim ThisNote As Act.Framework.Notes.Note
-        Dim ThisHistory As Act.Framework.Histories.History
         Dim ThisField As ACTField
-        Dim Dte As Date
         Dim StartTime As DateTime
         Dim StrAction As String
 
@@ -326,7 +317,7 @@ Partial Public Module ACTFMFunctions
 
         'Get the type of object
         StrAction = "Getting the ObjectType"
-        Dim ObjectType As String = UCase(ACTObject.GetType().Name.ToString)
+        Dim ObjectType As String = UCase(ACTObject.GetType().Name)
 
         'Populate ThisField
         StrAction = "Creating the ACTField"

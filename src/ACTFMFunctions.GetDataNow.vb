@@ -22,13 +22,13 @@ Partial Public Module ACTFMFunctions
     ''' </summary>
     Public Function GetDataNow(ByVal ACTObject As Object, ByVal FieldName As String, Optional ByVal Silent As Boolean = False, Optional ByVal SkipID As Boolean = False, Optional ByVal ReturnString As Boolean = True) As Object
         'get the data from the ACT database, and return it from there instead of going through the COM component for each field.
-        Dim Temp As Object
+        Dim FieldValue As Object
         Dim StepDesc As String = ""
         Try
             StepDesc = "Getting the Start DateTime"
             Dim StartTime As Date = Now
             StepDesc = "Getting the ObjectType"
-            Dim ObjectType As String = UCase(ACTObject.GetType().Name.ToString)
+            Dim ObjectType As String = UCase(ACTObject.GetType().Name)
             StepDesc = "Creating the ACTField"
             Dim MyField As New ACTField(FieldName, ACTObject)
 
@@ -78,7 +78,7 @@ Partial Public Module ACTFMFunctions
                 'I will need to get the info from the actdatabase itself, since there is more info there then I can get otherwise
                 'there may be code to try to handle most of the cases but I don't want to handle every case
 
-                Dim D As Act.Framework.Contacts.ContactFieldDescriptor = ACTGetDBFieldObject(MyField.DisplayName, MyField.RequestedObjectType, False, False)
+                Dim Descriptor As Act.Framework.Contacts.ContactFieldDescriptor = ACTGetDBFieldObject(MyField.DisplayName, MyField.RequestedObjectType, False, False)
 
                 Dim TableName As String = ""
                 Dim ColumnName As String = ""
@@ -89,7 +89,7 @@ Partial Public Module ACTFMFunctions
                 Dim RefTypeColumn As String = ""
 
                 Dim SQLConn As New SqlClient.SqlConnection(GetConnectionString)
-                Dim IntValue As Object = Nothing
+                Dim QueryValue As Object = Nothing
                 Try
                     SQLConn.Open()
                     ' ExecuteScalar keeps only the first row, so if several columns share this
@@ -116,52 +116,52 @@ Partial Public Module ACTFMFunctions
                     ' type column is filtered as well as the ID.
                     If RefTypeID.Length > 0 Then
                         ' With dbo.A.B stored, this selects column B from table A.
-                        IntValue = NewParameterizedCommand("SELECT " & QuoteName(RealTableName) & " FROM " & QuoteName(RealColumnName) & " WHERE " & QuoteName(IDField) & " = @p0 AND " & QuoteName(RefTypeColumn) & " = @p1", SQLConn, IDFieldVal, RefTypeID).ExecuteScalar
+                        QueryValue = NewParameterizedCommand("SELECT " & QuoteName(RealTableName) & " FROM " & QuoteName(RealColumnName) & " WHERE " & QuoteName(IDField) & " = @p0 AND " & QuoteName(RefTypeColumn) & " = @p1", SQLConn, IDFieldVal, RefTypeID).ExecuteScalar
                     ElseIf RealColumnName <> TableName And RealColumnName.Length > 0 Then
                         ' As above, column B from table A.
-                        IntValue = NewParameterizedCommand("SELECT " & QuoteName(RealTableName) & " FROM " & QuoteName(RealColumnName) & " WHERE " & QuoteName(IDField) & " = @p0", SQLConn, IDFieldVal).ExecuteScalar
+                        QueryValue = NewParameterizedCommand("SELECT " & QuoteName(RealTableName) & " FROM " & QuoteName(RealColumnName) & " WHERE " & QuoteName(IDField) & " = @p0", SQLConn, IDFieldVal).ExecuteScalar
                     Else
-                        IntValue = NewParameterizedCommand("SELECT " & QuoteName(ColumnName) & " FROM " & QuoteName(TableName) & " WHERE " & QuoteName(IDField) & " = @p0", SQLConn, IDFieldVal).ExecuteScalar
+                        QueryValue = NewParameterizedCommand("SELECT " & QuoteName(ColumnName) & " FROM " & QuoteName(TableName) & " WHERE " & QuoteName(IDField) & " = @p0", SQLConn, IDFieldVal).ExecuteScalar
                     End If
 
                     SQLConn.Close()
                     SQLConn.Dispose()
                     ' DBNull is turned into Nothing so the string path below returns "" for an
                     ' empty column.
-                    If IntValue Is DBNull.Value Then IntValue = Nothing
+                    If QueryValue Is DBNull.Value Then QueryValue = Nothing
                 Catch ex As Exception
                     SQLConn.Dispose()
                     ' A failed query is an error (the handler below returns Nothing), not a blank field.
                     Throw
                 End Try
-                Temp = IntValue
+                FieldValue = QueryValue
 
                 StepDesc = "Checking if it's a date and we need to do special stuff"
                 ' A field whose name contains DATE and has a non-null value with empty text is
                 ' replaced by 1/1/1900.
-                If Not Temp Is Nothing AndAlso (InStr(UCase(FieldName), "DATE") > 0 And General.GStr(Temp) = "") Then Temp = CDate("1/1/1900 12:00:00 AM")
+                If Not FieldValue Is Nothing AndAlso (InStr(UCase(FieldName), "DATE") > 0 And General.GStr(FieldValue) = "") Then FieldValue = CDate("1/1/1900 12:00:00 AM")
 
                 StepDesc = "returning our value"
                 If ReturnString = True Then
-                    If Not Temp Is Nothing Then
+                    If Not FieldValue Is Nothing Then
                         ' ACTFieldType values 10 to 13 are treated as date fields.
                         Select Case CInt(MyField.Field.ACTFieldType)
-                            Case 10, 11, 12, 13
+                            Case Database.FieldDataType.DateTime, Database.FieldDataType.Date, Database.FieldDataType.AnnualEvent, Database.FieldDataType.Time
                                 'date field
-                                If Temp.ToString = "12:00:00 AM" Then
+                                If FieldValue.ToString = "12:00:00 AM" Then
                                     Return ""
                                 Else
-                                    Return Temp.ToString
+                                    Return FieldValue.ToString
                                 End If
                             Case Else
                                 '1, 5, 9, 500, 3, 4, 2
-                                Return Temp.ToString
+                                Return FieldValue.ToString
                         End Select
                     Else
                         Return ""
                     End If
                 Else
-                    Return Temp
+                    Return FieldValue
                 End If
             Else
                 Return Nothing
@@ -228,20 +228,19 @@ Partial Public Module ACTFMFunctions
                         Fields = ACTFM.Lookups.GetColumnsByEntity(EN)
                     End If
                 Next
-                Field = CType(Field, Act.Framework.Lookups.CriteriaColumn)
             Else
                 Select Case UCase(FieldType)
-                    Case "CONTACT" : Fields = ACTFM.Contacts.GetContactFieldDescriptors : Field = CType(Field, Act.Framework.Contacts.ContactFieldDescriptor)
-                    Case "GROUP" : Fields = ACTFM.Groups.GetGroupFieldDescriptors : Field = CType(Field, Act.Framework.Groups.GroupFieldDescriptor)
-                    Case "COMPANY" : Fields = ACTFM.Companies.GetCompanyFieldDescriptors : Field = CType(Field, Act.Framework.Companies.CompanyFieldDescriptor)
+                    Case "CONTACT" : Fields = ACTFM.Contacts.GetContactFieldDescriptors
+                    Case "GROUP" : Fields = ACTFM.Groups.GetGroupFieldDescriptors
+                    Case "COMPANY" : Fields = ACTFM.Companies.GetCompanyFieldDescriptors
                     ' The method is called late-bound. If GetOpportunityFieldDescriptors cannot be
                     ' called, GetFieldDescriptors is used instead.
-                    Case "OPPORTUNITY" : Try : Fields = CObj(ACTFM.Opportunities).GetOpportunityFieldDescriptors : Field = CType(Field, Act.Framework.Opportunities.OpportunityFieldDescriptor) : Catch ex As Exception : Fields = CObj(ACTFM.Opportunities).GetFieldDescriptors : Field = CType(Field, Act.Framework.Opportunities.OpportunityFieldDescriptor) : End Try
-                    Case "NOTE" : Fields = ACTFM.Notes.GetFieldDescriptors : Field = CType(Field, Act.Framework.Notes.NoteFieldDescriptor)
-                    Case "ACTIVITY" : Fields = ACTFM.Activities.GetFieldDescriptors : Field = CType(Field, Act.Framework.Activities.ActivityFieldDescriptor)
-                    Case "HISTORY" : Fields = ACTFM.Histories.GetFieldDescriptors : Field = CType(Field, Act.Framework.Histories.HistoryFieldDescriptor)
-                    Case "PRODUCT" : Fields = ACTFM.Products.GetFieldDescriptors : Field = CType(Field, Act.Framework.Opportunities.ProductFieldDescriptor)
-                    Case "SECONDARYCONTACT" : Fields = ACTFM.Contacts.GetSecondaryContactFieldDescriptors : Field = CType(Field, Act.Framework.Contacts.ContactFieldDescriptor)
+                    Case "OPPORTUNITY" : Try : Fields = CObj(ACTFM.Opportunities).GetOpportunityFieldDescriptors : Catch ex As Exception : Fields = CObj(ACTFM.Opportunities).GetFieldDescriptors : End Try
+                    Case "NOTE" : Fields = ACTFM.Notes.GetFieldDescriptors
+                    Case "ACTIVITY" : Fields = ACTFM.Activities.GetFieldDescriptors
+                    Case "HISTORY" : Fields = ACTFM.Histories.GetFieldDescriptors
+                    Case "PRODUCT" : Fields = ACTFM.Products.GetFieldDescriptors
+                    Case "SECONDARYCONTACT" : Fields = ACTFM.Contacts.GetSecondaryContactFieldDescriptors
                 End Select
             End If
 
